@@ -1,0 +1,30 @@
+''' <summary>
+''' Adds no behaviour of its own. It is built and refreshed exactly like AutoPartsViewModel.
+''' </summary>
+Public Class OneContentsAutoPartsViewModel
+    Inherits AutoPartsViewModel
+
+    Public Sub New(service As Usecases.ResourceDataDatastoreService, viewParts As Models.ViewParts)
+        MyBase.New(service, viewParts)
+    End Sub
+End Class
+
+''' <summary>
+''' Value1 is null when the source text could not be parsed as a number.
+''' </summary>
+Public Class ChartItem
+
+    ''' <summary>
+    ''' 名称を取得或は設定します。
+    ''' </summary>
+    ''' <returns>名称</returns>
+    Public Property Name() As String
+
+
+    ''' <summary>
+    ''' 値1を取得或は設定します。
+    ''' </summary>
+    ''' <returns>値1</returns>
+    Public Property Value1() As Double?
+
+End Class
