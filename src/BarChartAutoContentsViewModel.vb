@@ -74,13 +74,13 @@ Public Class BarChartAutoContentsViewModel
             independentValuePathColumnName = ViewContents.IndependentValuePathBindSetting.BindColmun.ColumnName
         End If
 
-        For Each data In OrderedData
+        For Each row In OrderedData
             Dim xcolumn = String.Empty
             Dim ycolumn = String.Empty
             Dim chartValue As Double
 
             '軸項目と表示項目をセット
-            If data.TryGetValue(independentValuePathColumnName, xcolumn) AndAlso data.TryGetValue(dependentValuePathColumnName, ycolumn) AndAlso Double.TryParse(ycolumn, chartValue) Then
+            If row.TryGetValue(independentValuePathColumnName, xcolumn) AndAlso row.TryGetValue(dependentValuePathColumnName, ycolumn) AndAlso Double.TryParse(ycolumn, chartValue) Then
                 ' Rows missing either column, or whose value does not parse as a Double in the
                 ' current culture, are skipped. ChartItems can therefore hold fewer entries than
                 ' OrderedData.

@@ -57,14 +57,14 @@ Public Class DiagnosticService
     Private Function GetInstanceName(pid As Integer) As String
         ' List of Instance Name of process object.
         Dim category As New PerformanceCounterCategory("Process")
-        ' Matches the instance whose "ID Process" equals the pid, and instances whose counter
+        ' Matches the instance whose "ID Process" equals the pid, or (Mono) whose name is "PID/name"; instances whose counter
         ' cannot be read are skipped.
         For Each instance As String In category.GetInstanceNames()
             ' You want to create PerformanceCounter for the Instance object
             ' which has the Process ID performance counters value is same as target pid.
             Using processCounter As New PerformanceCounter("Process", "ID Process", instance, True)
                 Try
-                    If processCounter.RawValue = pid Then
+                    If processCounter.RawValue = pid OrElse instance.StartsWith($"{pid}/") Then
                         Return instance
                     End If
                 Catch ex As Exception

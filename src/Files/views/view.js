@@ -1,0 +1,5 @@
+IB_SKIN.showView('ViewWidth', 'ViewHeight', function (stage, canvas, cDiv, tDiv, tables, audioPlayer) {
+    var isAnimation = false;
+    'ViewScript'
+    return isAnimation;
+});
