@@ -19,7 +19,7 @@ Public Class BindSetting
         Return DirectCast(ConvertTo(GetRawValue(row), GetType(T)), T)
     End Function
 
-    Friend Function GetRawValue(row As Dictionary(Of String, String)) As Object
+    Private Function GetRawValue(row As Dictionary(Of String, String)) As Object
         Dim value As String = Nothing
         If BindColmun IsNot Nothing AndAlso row IsNot Nothing AndAlso row.TryGetValue(BindColmun.ColumnName, value) Then
             Return value
@@ -27,7 +27,7 @@ Public Class BindSetting
         Return DefaultValue
     End Function
 
-    Friend Shared Function IsEmpty(value As Object) As Boolean
+    Private Shared Function IsEmpty(value As Object) As Boolean
         Return value Is Nothing OrElse (TypeOf value Is String AndAlso CStr(value) = String.Empty)
     End Function
 

@@ -29,7 +29,6 @@ Namespace System.Windows.Media
 
     Public NotInheritable Class Colors
         Public Shared ReadOnly Property Transparent As Color = Color.FromArgb(0, 255, 255, 255)
-        Public Shared ReadOnly Property Black As Color = Color.FromArgb(255, 0, 0, 0)
     End Class
 
     ''' <summary>
