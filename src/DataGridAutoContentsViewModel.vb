@@ -133,7 +133,7 @@ Public Class DataGridAutoContentsViewModel
                       Me.FontSizeValue,
                       Me.FontFamilyValue,
                       Me.FontWeightValue,
-                      HTMLUtil.Encode(cellvalue)
+                      cellvalue
                     ))
             Next
 

@@ -122,7 +122,7 @@ Public Class TextAutoContentsViewModel
             .Replace("%LEFT%", Left) _
             .Replace("%HEIGHT%", Height) _
             .Replace("%WIDTH%", Width) _
-            .Replace("%TEXT%", HTMLUtil.Encode(Models.DisplayFormatter.Format(ViewContents.TextBindSetting.GetMatchData(Of String)(BindData), ViewContents.GetDisplayFormat(BindData)))) _
+            .Replace("%TEXT%", ToJSStringContent(Models.DisplayFormatter.Format(ViewContents.TextBindSetting.GetMatchData(Of String)(BindData), ViewContents.GetDisplayFormat(BindData)))) _
             .Replace("%FONT_FAMILY%", ToJSStringContent(ViewContents.FontFamilyBindSetting.GetMatchData(Of String)(BindData))) _
             .Replace("%FONT_STYLE%", ToJSStringContent(ViewContents.FontStyleBindSetting.GetMatchData(Of String)(BindData))) _
             .Replace("%FONT_WEIGHT%", fontWeightValue) _

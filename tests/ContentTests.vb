@@ -17,6 +17,7 @@ Public Class ContentTests
         Assert.Contains("new createjs.Text(unescape('1,234'), ' 400 20px """"', 'rgba(255,0,0,1.0)')", js)
         Assert.Contains("text.x = 110;", js)
         Assert.Contains("text.y = 70;", js)
+        Assert.Contains("unescape('it\u0027s \u0022ok\u0022 \u0026 \u003chot\u003e')", Draw(Content(Types.Text, "Text", "it's ""ok"" & <hot>"), Rows))
     End Sub
 
     <Fact>
@@ -81,6 +82,7 @@ Public Class ContentTests
         Assert.DoesNotContain("#FFFF0000", js)
         Assert.True(js.IndexOf(">640<") < js.IndexOf(">1,234<"))
         Assert.Contains("document.getElementById('table7_wrapper')", js)
+        Assert.Contains(">hot &amp; loud<br>now</td>", Draw(Content(Types.DataGrid), Row("Note", "hot & loud" & vbLf & "now")))
     End Sub
 
     <Fact>

@@ -45,7 +45,7 @@ var IB_SKIN = (function () {
             this.stop();
             var element = this.element = new window.Audio(audio.src);
             var left = audio.options.repeatCount || 1;
-            element.loop = !!audio.options.loop;
+            element.loop = 'loop' in audio.options;
             element.onended = function () {
                 if (--left > 0) { element.currentTime = 0; element.play(); }
             };
@@ -85,6 +85,7 @@ var IB_SKIN = (function () {
         tables = [];
         ['cDiv', 'tDiv', 'cameraDiv', 'childCanvasDiv', 'linkDiv'].forEach(function (id) { area(id).innerHTML = ''; });
         if (stage) stage.removeAllChildren();
+        area('chartCanvas').onmousemove = area('chartCanvas').onmouseleave = null;
     }
 
     // Called by each view script: draws the view with the created script, then places the
@@ -154,7 +155,7 @@ var CreateJSHelper = {
 };
 
 // Draws a span per data unit between config.time start and end, in its colour, inside the
-// padding, with its label when showLabel.
+// padding, with its label when showLabel; config.tooltip(unit) shows beside the pointer over a span.
 function TimelineChart(canvas, settings) {
     this.canvas = canvas;
     this.config = settings.config;
@@ -172,19 +173,44 @@ TimelineChart.prototype.draw = function () {
         var ratio = (new Date(time).getTime() - start) / (end - start);
         return left + width * Math.min(1, Math.max(0, ratio));
     };
+    // The labels are HTML: the canvas draws the text they stand for.
+    var text = function (html) {
+        var element = document.createElement('textarea');
+        element.innerHTML = html;
+        return element.value;
+    };
+    var spans = [];
     ctx.fillStyle = config.backgroundColor;
     ctx.fillRect(left, top, width, height);
     this.data.forEach(function (unit) {
         var from = x(unit.startTime), to = x(unit.endTime);
+        unit.startTimeText = new Date(unit.startTime).toLocaleString();
+        unit.endTimeText = new Date(unit.endTime).toLocaleString();
+        spans.unshift({ unit: unit, from: from, to: to });
         ctx.fillStyle = unit.color;
         ctx.fillRect(from, top, to - from, height);
         if (config.label.showLabel && unit.label) {
             ctx.fillStyle = '#000';
             ctx.font = config.label.fontSize + ' ' + config.label.fontFamily;
             ctx.textBaseline = 'middle';
-            ctx.fillText(unit.label, from + 2, top + height / 2, Math.max(0, to - from - 4));
+            ctx.fillText(text(unit.label), from + 2, top + height / 2, Math.max(0, to - from - 4));
         }
     });
+    // One tooltip in cDiv, which each view load empties; the handlers replace the last load's.
+    var tip = document.createElement('div');
+    tip.style.cssText = 'position: absolute; display: none; z-index: 1000; background: #fff; border: 1px solid #888; padding: 4px; font: 12px sans-serif; white-space: nowrap;';
+    document.getElementById('cDiv').appendChild(tip);
+    this.canvas.onmousemove = function (e) {
+        var span = e.offsetY >= top && e.offsetY <= top + height && spans.filter(function (s) {
+            return e.offsetX >= s.from && e.offsetX <= s.to;
+        })[0];
+        tip.style.display = span ? 'block' : 'none';
+        if (!span) return;
+        tip.innerHTML = config.tooltip(span.unit);
+        tip.style.left = (e.offsetX + 12) + 'px';
+        tip.style.top = (e.offsetY + 12) + 'px';
+    };
+    this.canvas.onmouseleave = function () { tip.style.display = 'none'; };
     ctx.strokeStyle = config.borderColor;
     ctx.lineWidth = parseFloat(config.borderWidth);
     ctx.strokeRect(left, top, width, height);
