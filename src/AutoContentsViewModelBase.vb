@@ -209,9 +209,9 @@ Public MustInherit Class AutoContentsViewModelBase
             Case Contents.RotateAnimationTypes.CW
                 ' Each rotation tween loops a full 360-degree turn every 2000 ms; the sign of the
                 ' target only sets the turning direction.
-                rotateJs = String.Format("createjs.Tween.get({0}, {{loop:true}}).to({{rotation:-360}}, 2000);", elementName)
-            Case Contents.RotateAnimationTypes.CCW
                 rotateJs = String.Format("createjs.Tween.get({0}, {{loop:true}}).to({{rotation:360}}, 2000);", elementName)
+            Case Contents.RotateAnimationTypes.CCW
+                rotateJs = String.Format("createjs.Tween.get({0}, {{loop:true}}).to({{rotation:-360}}, 2000);", elementName)
         End Select
 
         '点滅JS作成

@@ -128,7 +128,8 @@ Public Class AutoPartsListViewModel
 
             Dim uniqueKeys1 As Boolean = ViewParts.UniqueKey.Any(Function(c) Not String.IsNullOrEmpty(c.Value))
 
-            If Not IsNothing(rules1) Then
+            ' A cell of a template without contents stays Nothing and has nothing to bind.
+            If Not IsNothing(rules1) AndAlso Not IsNothing(rows) Then
                 Dim selectRuleKey As Dictionary(Of String, String) = Nothing
                 If Not IsNothing(Resource) AndAlso Resource.ColumnDefinitions.Any(Function(c) c.Key) Then
                     For Each rn As Dictionary(Of String, String) In rules1

@@ -15,6 +15,8 @@ Public Class BarChartAutoContentsViewModel
     ''' the axis maximum.
     ''' </summary>
     Private ChartItems As New List(Of ChartItem)
+    ''' <summary>The rows that gave the bars, in the same order; the bar colours are read from them.</summary>
+    Private ChartRows As New List(Of Dictionary(Of String, String))
 
     Public Sub New(viewContents As ViewContents, viewParts As ViewParts)
         MyBase.New(viewContents, viewParts)
@@ -65,6 +67,7 @@ Public Class BarChartAutoContentsViewModel
 
         ' Cleared so repeated binds replace the bars instead of appending to them.
         ChartItems.Clear()
+        ChartRows.Clear()
 
         If Not IsNothing(ViewContents.DependentValuePathBindSetting.BindColmun) Then
             dependentValuePathColumnName = ViewContents.DependentValuePathBindSetting.BindColmun.ColumnName
@@ -88,6 +91,7 @@ Public Class BarChartAutoContentsViewModel
                     .Name = xcolumn,
                     .Value1 = chartValue
                 })
+                ChartRows.Add(row)
             End If
         Next
     End Sub
@@ -120,8 +124,8 @@ Public Class BarChartAutoContentsViewModel
         ' cannot end the string or a surrounding script tag.
         Dim labels As String = String.Join(",", ChartItems.Select(Function(item) JsonConvert.ToString(item.Name, """"c, StringEscapeHandling.EscapeHtml)))
         Dim argments As String = String.Join(",", ChartItems.Select(Function(item) item.Value1))
-        ' Colours are computed from OrderedData in its sorted order.
-        Dim backgroundColor As String = Me.ViewContents.GetChartSeriesColors(OrderedData).GetJSRGBA()
+        ' Colours are computed from the rows that gave the bars, in their sorted order.
+        Dim backgroundColor As String = Me.ViewContents.GetChartSeriesColors(ChartRows).GetJSRGBA()
         Dim sb As New StringBuilder()
         sb.AppendLine("{")
         sb.AppendLine("    labels: [{0}],", labels)

@@ -90,7 +90,8 @@ Public Class CameraAutoContentsViewModel
     End Function
 
     Private Function GetViewerTemplateJSWithoutControlPanel() As String
-        ' isLoading allows only one request in flight at a time. The timestamp query makes each
+        ' isLoading allows only one request in flight at a time; a failed request ends it too, so
+        ' the next tick tries again. The timestamp query makes each
         ' request distinct, so the browser fetches a fresh frame, which is drawn on the page
         ' canvas at the part rectangle.
         Return <![CDATA[
@@ -105,6 +106,9 @@ Public Class CameraAutoContentsViewModel
                 isLoading = true;
                 img.onload = function () {
                     canvas.getContext('2d').drawImage(img, %LEFT%, %TOP%, %WIDTH%, %HEIGHT%);
+                    isLoading = false;
+                }
+                img.onerror = function () {
                     isLoading = false;
                 }
             };

@@ -48,7 +48,7 @@ Public Class DataGridAutoContentsViewModel
                 Dim dataView As DataView = datas.ToDataTable({ViewContents.SortBindSetting.BindColmun.ColumnName}, Nothing, "").DefaultView
                 Dim order As String = If(CType(ViewContents.OrderBindSetting.DefaultValue, Boolean), "ASC", "DESC")
 
-                dataView.Sort = ViewContents.SortBindSetting.BindColmun.ColumnName + " " + order
+                dataView.Sort = "[" + ViewContents.SortBindSetting.BindColmun.ColumnName + "] " + order
                 Me.GridTable = dataView.ToTable
 
                 ' Returns early so the unsorted fallback below does not overwrite the sorted
@@ -158,7 +158,7 @@ Public Class DataGridAutoContentsViewModel
 
         Dim js As String = "var newTag = document.createElement('table');" &
                            "newTag.id = '" & tableId & "';" &
-                           "newTag.innerHTML = unescape('" & innerHtml & "');" &
+                           "newTag.innerHTML = " & Newtonsoft.Json.JsonConvert.ToString(innerHtml, "'"c) & ";" &
                            "tDiv.appendChild(newTag);" & vbCrLf &
                            "var tObj = " & String.Format(DATATABLES_JS, tableId, Me.Height) &
                            "tables.push(tObj);" &
@@ -229,8 +229,8 @@ Public Class DataGridAutoContentsViewModel
 
     Public ReadOnly Property AutoPositionIndex As Integer
         Get
-            ' Computed from the rows in incoming order, before any sort.
-            Return Me.ViewContents.GetAutoPositionStartIndex(Me.TableData)
+            ' Computed from the rows in displayed order, after any sort.
+            Return Me.ViewContents.GetAutoPositionStartIndex(Me.GridTable.AsEnumerable().Select(Function(r) Me.GridTable.Columns.Cast(Of DataColumn)().ToDictionary(Function(c) c.ColumnName, Function(c) Convert.ToString(r(c)))))
         End Get
     End Property
     Public ReadOnly Property UseAutoPosition As Boolean

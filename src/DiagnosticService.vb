@@ -28,10 +28,14 @@ Public Class DiagnosticService
     End Sub
 
     ''' <summary>
-    ''' Only stops the timer.
+    ''' Stops the timer and releases it and the counters.
     ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Me.Timer.Stop()
+        Me.Timer.Dispose()
+        For Each counter In Me.CollectItems
+            counter.Dispose()
+        Next
     End Sub
 
 

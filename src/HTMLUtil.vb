@@ -9,6 +9,6 @@ Public Class HTMLUtil
     Public Shared Function NewLineToBR(str As String) As String
         ' Encoding runs first so the inserted <br> stays markup. CRLF is replaced before LF,
         ' giving one <br> per break.
-        Return HttpUtility.HtmlEncode(str).Replace("\r\n", "<br>").Replace("\n", "<br>").Replace(vbNewLine, "<br>").Replace(vbLf, "<br>")
+        Return HttpUtility.HtmlEncode(str).Replace(vbNewLine, "<br>").Replace(vbLf, "<br>")
     End Function
 End Class

@@ -4,7 +4,7 @@ Public Class LinkButtonAutoContentsViewModel
     ''' <summary>
     ''' An absolutely placed div with a high z-index lies over the drawing to catch clicks. A
     ''' non-empty viewId swaps the URL for the current page with a viewId parameter, and the
-    ''' parameters follow after '&amp;'.
+    ''' parameters follow after '?', or after '&amp;' when the URL already has a query.
     ''' </summary>
     Private ReadOnly JsTemplate As String = "(function() {{
     var elem = document.createElement('div');
@@ -30,9 +30,9 @@ Public Class LinkButtonAutoContentsViewModel
         var parameterString = '{6}';
         var shouldOpenNewWindow = {7};
         if (shouldOpenNewWindow) {{
-            window.open(url + (parameterString ? '&' + parameterString : ''));
+            window.open(url + (parameterString ? (url.indexOf('?') < 0 ? '?' : '&') + parameterString : ''));
         }} else {{
-             location.href = url + (parameterString ? '&' + parameterString : '');
+             location.href = url + (parameterString ? (url.indexOf('?') < 0 ? '?' : '&') + parameterString : '');
         }}
     }});
 }})();"
@@ -59,7 +59,7 @@ Public Class LinkButtonAutoContentsViewModel
             viewId = If(ViewContents.GetViewId(BindData) > 0, ViewContents.GetViewId(BindData), 0)
         End If
 
-        Return String.Format(JsTemplate, Left, Top, Width, Height, viewId, EncodeJsString(url?.ToString), EncodeJsString(String.Join("&", ViewContents.GetParameters.Select(Function(p) $"{p.Name}={p.Value}"))), ShouldOpenNewWindow.ToString.ToLower)
+        Return String.Format(JsTemplate, Left, Top, Width, Height, viewId, EncodeJsString(url?.ToString), EncodeJsString(String.Join("&", ViewContents.GetParameters.Select(Function(p) $"{Net.WebUtility.UrlEncode(p.Name)}={Net.WebUtility.UrlEncode(p.Value)}"))), ShouldOpenNewWindow.ToString.ToLower)
     End Function
 
     Private Shared Function EncodeJsString(value As String) As String

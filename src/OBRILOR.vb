@@ -45,18 +45,18 @@ Public Class OBRILOR
                 Throw New Exception("出力先設定が存在しません")
             End If
 
-            ' This passes when any one setting has an AutoView; the loop below reads AutoView on
-            ' every setting.
+            ' This passes when any one setting has an AutoView; the settings without one are left
+            ' out below.
             If autoOutputs.All(Function(o) IsNothing(o.AutoView)) Then
                 Throw New Exception("オートビュー設定が存在しません")
             End If
 
             Logger.Debug($"Begin Initialize Elapsed Time={sw.ElapsedMilliseconds}ms")
-            Initialize(autoOutputs.FirstOrDefault.OutputPath, autoOutputs.Select(Function(ao) ao.AutoView).Distinct.ToList)
+            Initialize(autoOutputs.FirstOrDefault.OutputPath, autoOutputs.Select(Function(ao) ao.AutoView).Where(Function(av) Not IsNothing(av)).Distinct.ToList)
             Logger.Debug($"Complete Initialize Elapsed Time={sw.ElapsedMilliseconds}ms")
 
             Logger.Debug($"Begin Create Outputer Elapsed Time={sw.ElapsedMilliseconds}ms")
-            For Each autoOutput In autoOutputs
+            For Each autoOutput In autoOutputs.Where(Function(ao) Not IsNothing(ao.AutoView))
                 For Each autoViewConfig In autoOutput.AutoView.AutoViewConfigs
                     AutoOutputers.Add(New AutoOutputer(autoViewConfig, autoOutput.OutputPath))
                 Next

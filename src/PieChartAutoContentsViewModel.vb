@@ -4,6 +4,8 @@ Public Class PieChartAutoContentsViewModel
     Inherits ChartBaseAutoContentsViewModel
 
     Private ChartItems As New List(Of ChartItem)
+    ''' <summary>The rows that gave the slices, in the same order; the slice colours are read from them.</summary>
+    Private ChartRows As New List(Of Dictionary(Of String, String))
     Private OrderedData As IEnumerable(Of Dictionary(Of String, String))
 
     Public Sub New(viewContents As Models.ViewContents, viewParts As Models.ViewParts)
@@ -36,15 +38,17 @@ Public Class PieChartAutoContentsViewModel
         If Not IsNothing(ViewContents.DependentValuePathBindSetting.BindColmun) Then valueBinding = ViewContents.DependentValuePathBindSetting.BindColmun.ColumnName
         ' Cleared so that repeated binding does not add to earlier items.
         ChartItems.Clear()
+        ChartRows.Clear()
         For Each taget In OrderedData
             Dim nameValue As String = String.Empty
             Dim valueValue As String = String.Empty
-            ' Rows lacking either bound column are left out. A value that is not an integer, such
-            ' as "12.5", becomes 0.
+            ' Rows lacking either bound column are left out. A value that is not a number becomes
+            ' 0, while "12.5" stays 12.5.
             If taget.TryGetValue(nameBinding, nameValue) AndAlso taget.TryGetValue(valueBinding, valueValue) Then
-                Dim value As Integer = 0
-                Integer.TryParse(valueValue, value)
+                Dim value As Double = 0
+                Double.TryParse(valueValue, value)
                 ChartItems.Add(New ChartItem With {.Name = nameValue, .Value1 = value})
+                ChartRows.Add(taget)
             End If
         Next
     End Sub
@@ -67,9 +71,8 @@ Public Class PieChartAutoContentsViewModel
         sb.AppendLine("    labels : [{0}],", String.Join(",", {labels}))
         sb.AppendLine("    datasets : [{")
         sb.AppendLine("        data: [{0}],", String.Join(",", {datas}))
-        ' Colours follow OrderedData row order, so they line up with the slices only while every
-        ' row yields one item.
-        sb.AppendLine("        backgroundColor: [{0}]", String.Join(",", CreateColorPalletes(OrderedData).Select(Function(c) $"'{GetJSRGBA(c)}'")))
+        ' Colours come from the rows that gave the slices, so they line up with them.
+        sb.AppendLine("        backgroundColor: [{0}]", String.Join(",", CreateColorPalletes(ChartRows).Select(Function(c) $"'{GetJSRGBA(c)}'")))
         sb.AppendLine("    }]")
         sb.AppendLine("};")
         sb.AppendLine("var chartData = {")

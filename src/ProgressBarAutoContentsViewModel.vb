@@ -21,9 +21,9 @@ Public Class ProgressBarAutoContentsViewModel
         ' Width 300 give 75.
         Dim valueWidth As Double = ((ViewContents.ValueBindSetting.GetMatchData(Of Double)(BindData) - minValue) / (maxValue - minValue)) * Width
         ' When value, min and max are equal, 0/0 gives NaN and an empty bar. Negative infinity is
-        ' also caught here, while positive infinity gives a full bar.
+        ' also caught here, while positive infinity or a value past max gives a full bar.
         If valueWidth < 0 OrElse Double.IsNaN(valueWidth) Then valueWidth = 0
-        If Double.IsInfinity(valueWidth) Then valueWidth = Width
+        If Double.IsInfinity(valueWidth) OrElse valueWidth > Width Then valueWidth = Width
         Return String.Format(JsTemplate, Left.ToString, Top.ToString, Width.ToString, Height.ToString, GetJSCode(ViewContents.ForegroundBindSetting.GetMatchData(Of Windows.Media.Color)(BindData)), Left.ToString, Top.ToString, valueWidth.ToString, Height.ToString, ViewContents.OpacityBindSetting.GetMatchData(Of Double)(BindData).ToString) & GetAnimationJs("pBar")
     End Function
 

@@ -22,7 +22,7 @@ Public Class TextAutoContentsViewModel
 
         sb.Append("")
         sb.Append("(function() {" & vbLf)
-        sb.Append("    var text = new createjs.Text(unescape('%TEXT%'), '%FONT_STYLE% %FONT_WEIGHT% %FONT_SIZE%px ""%FONT_FAMILY%""', '%FONT_COLOR%');" & vbLf)
+        sb.Append("    var text = new createjs.Text('%TEXT%', '%FONT_STYLE% %FONT_WEIGHT% %FONT_SIZE%px ""%FONT_FAMILY%""', '%FONT_COLOR%');" & vbLf)
         sb.Append("    text.alpha = %ALPHA%;" & vbLf)
         sb.Append("    text.x = %POSITION_X%;" & vbLf)
         sb.Append("    text.y = %POSITION_Y%;" & vbLf)
@@ -62,7 +62,7 @@ Public Class TextAutoContentsViewModel
         sb.Append("    canvas.style.zIndex = 105;" & vbLf)
         sb.Append("    document.getElementById('childCanvasDiv').appendChild(canvas);" & vbLf)
         sb.Append("    var new_stage = new createjs.Stage(id);" & vbLf)
-        sb.Append("    var text = new createjs.Text(unescape('%TEXT%'), '%FONT_STYLE% %FONT_WEIGHT% %FONT_SIZE%px ""%FONT_FAMILY%""', '%FONT_COLOR%');" & vbLf)
+        sb.Append("    var text = new createjs.Text('%TEXT%', '%FONT_STYLE% %FONT_WEIGHT% %FONT_SIZE%px ""%FONT_FAMILY%""', '%FONT_COLOR%');" & vbLf)
         sb.Append("    text.x = %POSITION_X%;" & vbLf)
         sb.Append("    text.y = %POSITION_Y%;" & vbLf)
         sb.Append("    text.textAlign = '%TEXT_ALIGN%';" & vbLf)
@@ -97,13 +97,13 @@ Public Class TextAutoContentsViewModel
         End Select
 
         Dim verticalAlign = ViewContents.VerticalAlignmentBindSetting.GetMatchData(Of String)(BindData).ToLower()
-        ' y is the top of the text, so centring subtracts half the scaled font height. For
-        ' example, Height 100, font 20, YRatio 1 and center add 40.
+        ' y is the top of the text, so centring subtracts half the font height as drawn (scaled by
+        ' the larger ratio). For example, Height 100, font 20, ratio 1 and center add 40.
         Select Case verticalAlign
             Case "center"
-                actuallyTop += Height / 2 - ViewContents.GetFontSize(BindData) * ViewParts.YRatio / 2
+                actuallyTop += Height / 2 - ViewContents.GetFontSize(BindData) * Math.Max(XRatio, YRatio) / 2
             Case "bottom"
-                actuallyTop += Height - ViewContents.GetFontSize(BindData) * ViewParts.YRatio
+                actuallyTop += Height - ViewContents.GetFontSize(BindData) * Math.Max(XRatio, YRatio)
         End Select
 
         ' The setting holds a WPF weight name, which is turned into the numeric OpenType weight

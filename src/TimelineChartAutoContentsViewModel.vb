@@ -51,7 +51,7 @@ Public Class TimelineChartAutoContentsViewModel
                     startTime: item.startTime,
                     endTime: item.endTime,
                     color: item.color,
-                    label: unescape(item.label)
+                    label: item.label
                 }};
             }})
         }});
@@ -77,7 +77,7 @@ Public Class TimelineChartAutoContentsViewModel
             If (first.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, tmp)) Then
                 dv = datas.ToDataTable({ViewContents.SortBindSetting.BindColmun.ColumnName}).DefaultView
                 Dim sortDirection = If(ViewContents.OrderBindSetting.DefaultValue, "ASC", "DESC")
-                dv.Sort = ViewContents.SortBindSetting.BindColmun.ColumnName & " " & sortDirection
+                dv.Sort = "[" & ViewContents.SortBindSetting.BindColmun.ColumnName & "] " & sortDirection
             Else
                 dv = datas.ToDataTable().DefaultView
             End If
@@ -86,6 +86,8 @@ Public Class TimelineChartAutoContentsViewModel
         End If
 
         Datatable = dv.ToTable()
+        ' The chart draws the rows in the table's order, sorted or not.
+        TableData = Datatable.AsEnumerable().Select(Function(r) Datatable.Columns.Cast(Of DataColumn)().ToDictionary(Function(c) c.ColumnName, Function(c) r.Field(Of Object)(c)?.ToString())).ToList()
     End Sub
 
     ''' <summary>
@@ -128,8 +130,7 @@ Public Class TimelineChartAutoContentsViewModel
 
     ''' <summary>
     ''' Every row must hold the start and end columns. Labels go through HTMLUtil.Encode, and the
-    ''' JSON escapes HTML characters so it can sit inside the script. The template then runs each
-    ''' label through unescape.
+    ''' JSON escapes HTML characters so it can sit inside the script.
     ''' </summary>
     Public Overrides Function GetCreateJS(viewWidth As Integer, viewHeight As Integer) As String
         ' Generate Json Data
@@ -146,7 +147,7 @@ Public Class TimelineChartAutoContentsViewModel
         Dim paddingRight = viewWidth - (Left + Width)
         Dim paddingBottom = viewHeight - (Top + Height)
 
-        Dim bool = (Not IsNothing(LabelColumn)).ToString().ToLower
+        Dim bool = (Not String.IsNullOrEmpty(LabelColumn)).ToString().ToLower
         ' JsonConvert.ToString returns the times already wrapped in single quotes, which is why
         ' {12} and {13} are unquoted in the template.
         Return String.Format(JsTemplate,

@@ -14,18 +14,19 @@ Public Class ContentTests
     <Fact>
     Public Sub Text_DrawsTheFormattedValue()
         Dim js = Draw(Content(Types.Text, "Text", Actual, "DisplayFormat", "Number", "FontSize", "20", "Foreground", Build.Col("Color")), Rows)
-        Assert.Contains("new createjs.Text(unescape('1,234'), ' 400 20px """"', 'rgba(255,0,0,1.0)')", js)
+        Assert.Contains("new createjs.Text('1,234', ' 400 20px """"', 'rgba(255,0,0,1.0)')", js)
         Assert.Contains("text.x = 110;", js)
         Assert.Contains("text.y = 70;", js)
-        Assert.Contains("unescape('it\u0027s \u0022ok\u0022 \u0026 \u003chot\u003e')", Draw(Content(Types.Text, "Text", "it's ""ok"" & <hot>"), Rows))
+        Assert.Contains("Text('it\u0027s \u0022ok\u0022 \u0026 \u003chot\u003e 100%25'", Draw(Content(Types.Text, "Text", "it's ""ok"" & <hot> 100%25"), Rows))
     End Sub
 
     <Fact>
     Public Sub Image_TakesItsOpacityFromTheRow()
-        Dim js = Draw(Content(Types.Image, "Stretch", "Fill", "Opacity", Build.Col("Op")), Row("Op", "0.5"))
+        Dim js = Draw(Content(Types.Image, "Stretch", "Fill", "Opacity", Build.Col("Op"), "RotateAnimation", "CW"), Row("Op", "0.5"))
         Assert.Contains("getBitmap(""7"", ""views/images/7.png""", js)
         Assert.Contains("image.alpha = 0.5;", js)
         Assert.Contains("image.scaleX = 200 / bound.width;", js)
+        Assert.Contains(".to({rotation:360}, 2000);", js)
     End Sub
 
     <Fact>
@@ -44,6 +45,8 @@ Public Class ContentTests
     Public Sub ProgressBar_FillsItsShareOfTheRange()
         Dim js = Draw(Content(Types.ProgressBar, "Value", Build.Col("Done"), "Maximum", "200", "Foreground", "#FF0000FF"), Row("Done", "50"))
         Assert.Contains("g.beginFill(""#0000FF"");g.drawRect(110,70,50,100);", js)
+        ' A value past the maximum fills the bar and no more.
+        Assert.Contains("g.drawRect(110,70,200,100);var pBar", Draw(Content(Types.ProgressBar, "Value", "300", "Maximum", "200"), Rows))
     End Sub
 
     <Fact>
@@ -54,6 +57,12 @@ Public Class ContentTests
         Assert.Contains("var viewId = '2';", js)
         Assert.Contains("var parameterString = 'mode=x';", js)
         Assert.Contains("var shouldOpenNewWindow = false;", js)
+        ' An absolute URL without a query takes the parameters after '?'.
+        link = Content(Types.LinkButton, "Url", "http://localhost:8000/report")
+        link.Parameters.Add(New Parameter With {.Name = "mode", .Value = "x"})
+        js = Draw(link, Rows)
+        Assert.Contains("var url = 'http://localhost:8000/report';", js)
+        Assert.Contains("location.href = url + (parameterString ? (url.indexOf('?') < 0 ? '?' : '&') + parameterString : '');", js)
     End Sub
 
     <Fact>
@@ -61,6 +70,8 @@ Public Class ContentTests
         Dim camera = Content(Types.Camera, "IsNetwork", Build.Col("Net"), "Url", "http://localhost:8554/")
         Assert.Contains("img.src = 'http://localhost:8554/Streaming/Channels/1/picture'", Draw(camera, Row("Net", "True")))
         Assert.Equal("", Draw(camera, Row("Net", "False")))
+        ' A failed snapshot lets the next tick ask again.
+        Assert.Contains("img.onerror = function () {" & vbLf & "                    isLoading = false;", Draw(camera, Row("Net", "True")))
     End Sub
 
     <Fact>
@@ -83,6 +94,14 @@ Public Class ContentTests
         Assert.True(js.IndexOf(">640<") < js.IndexOf(">1,234<"))
         Assert.Contains("document.getElementById('table7_wrapper')", js)
         Assert.Contains(">hot &amp; loud<br>now</td>", Draw(Content(Types.DataGrid), Row("Note", "hot & loud" & vbLf & "now")))
+        ' Backslashes and percent signs stay as they are, in a plain script string.
+        js = Draw(Content(Types.DataGrid), Row("Note", "C:\new\route %3Cb%3E"))
+        Assert.Contains("newTag.innerHTML = '<thead", js)
+        Assert.Contains(">C:\\new\\route %3Cb%3E</td>", js)
+        ' The auto position counts rows as the sorted table shows them.
+        js = Draw(Content(Types.DataGrid, "Sort", Actual, "Order", "True", "AutoPosition", Build.Col("Here")),
+                  Row("Line", "A", "Actual", "1234", "Here", "True"), Row("Line", "B", "Actual", "640", "Here", "False"))
+        Assert.Contains("IB_SKIN.scrollTable('table7', 1);", js)
     End Sub
 
     <Fact>
@@ -91,6 +110,7 @@ Public Class ContentTests
         Assert.Contains("labels : [""A"",""B""],", js)
         Assert.Contains("data: [1234,640],", js)
         Assert.Contains("backgroundColor: ['rgba(255,0,0,1.0)','rgba(255,0,41,1.0)']", js)
+        Assert.Contains("data: [12.5],", Draw(Content(Types.PieChart, "IndependentValuePath", Line, "DependentValuePath", Actual), Row("Line", "A", "Actual", "12.5")))
     End Sub
 
     <Fact>
@@ -156,5 +176,11 @@ Public Class ContentTests
         Assert.Contains("""color"": ""rgba(0,255,0,1.0)"",", js)
         Assert.Contains("""label"": ""Gear""", js)
         Assert.Contains("start: '2026-01-01T08:00',", js)
+        Assert.Contains("label: item.label", js)
+        ' Sorted on a column, descending: the later span comes first.
+        js = Draw(Content(Types.TimelineChart, "TimelineChartTimeUnitStartTimeColumn", Build.Col("S"), "TimelineChartTimeUnitEndTimeColumn", Build.Col("E"),
+                          "TimelineChartTimeUnitLabelColumn", Build.Col("Name"), "Sort", Build.Col("S"), "Order", "False"),
+                  Row("S", "09:00", "E", "10:00", "Name", "Gear"), Row("S", "11:00", "E", "12:00", "Name", "Shaft"))
+        Assert.True(js.IndexOf("Shaft") < js.IndexOf("Gear"))
     End Sub
 End Class

@@ -33,10 +33,10 @@ Public Class PartTests
     <Fact>
     Public Sub RefreshResource_PicksTheFirstRowMatchingTheKeys()
         Database(Table)
-        Assert.Contains("unescape('r2')", Show(Keyed(Lines(True), "B")))
+        Assert.Contains("Text('r2'", Show(Keyed(Lines(True), "B")))
         Dim parameters As New List(Of Parameter) From {New Parameter With {.Name = "Line", .Value = "C"}}
-        Assert.Contains("unescape('r4')", Show(Keyed(Lines(True), "Line", isParameter:=True), parameters))
-        Assert.Contains("unescape('r1')", Show(Keyed(Lines(False), "B")))
+        Assert.Contains("Text('r4'", Show(Keyed(Lines(True), "Line", isParameter:=True), parameters))
+        Assert.Contains("Text('r1'", Show(Keyed(Lines(False), "B")))
     End Sub
 
     <Fact>
@@ -47,9 +47,16 @@ Public Class PartTests
         list.OriginalWidth = 200
         list.OriginalHeight = 100
         Dim cells = Show(list).Split({"(function() {"}, StringSplitOptions.RemoveEmptyEntries)
-        Assert.Equal({"r1", "r2", "r3", "r4"}, cells.Select(Function(c) c.Substring(c.IndexOf("unescape('") + 10, 2)))
+        Assert.Equal({"r1", "r2", "r3", "r4"}, cells.Select(Function(c) c.Substring(c.IndexOf("Text('") + 6, 2)))
         Assert.Contains("text.x = 310;", cells(3))
         Assert.Contains("text.y = 170;", cells(3))
+        ' A list part whose template has no contents still refreshes.
+        Dim empty = Keyed(Lines(True), "")
+        empty.ViewPartsType = ViewParts.ViewPartsTypes.List
+        empty.OriginalHeight = 100
+        Dim model = AutoPartsModelFactory.Create(New ResourceDataDatastoreService(), empty)
+        model.RefreshResource(Nothing)
+        Assert.Equal("", model.GetCreateJS(1000, 800))
     End Sub
 
     <Fact>

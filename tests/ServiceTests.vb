@@ -16,7 +16,8 @@ Public Class ServiceTests
     <Fact>
     Public Sub Service_WritesThePageAndRewritesTheViewWithFreshData()
         Dim output = NewFolder()
-        Dim sdf = ExampleDatabase(output)
+        ' A second output setting without an auto view is left out.
+        Dim sdf = ExampleDatabase(output, "INSERT INTO AutoOutput VALUES (2, 9, @out)")
         Using service = ServiceRun.Start(sdf)
             Dim mainJs = Path.Combine(output, "views", "main.js")
             ServiceRun.WaitFor(Function() ServiceRun.ReadText(mainJs).Contains("Shaft"))
