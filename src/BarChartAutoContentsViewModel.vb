@@ -15,8 +15,6 @@ Public Class BarChartAutoContentsViewModel
     ''' the axis maximum.
     ''' </summary>
     Private ChartItems As New List(Of ChartItem)
-    ''' <summary>The rows that gave the bars, in the same order; the bar colours are read from them.</summary>
-    Private ChartRows As New List(Of Dictionary(Of String, String))
 
     Public Sub New(viewContents As ViewContents, viewParts As ViewParts)
         MyBase.New(viewContents, viewParts)
@@ -67,7 +65,6 @@ Public Class BarChartAutoContentsViewModel
 
         ' Cleared so repeated binds replace the bars instead of appending to them.
         ChartItems.Clear()
-        ChartRows.Clear()
 
         If Not IsNothing(ViewContents.DependentValuePathBindSetting.BindColmun) Then
             dependentValuePathColumnName = ViewContents.DependentValuePathBindSetting.BindColmun.ColumnName
@@ -89,9 +86,9 @@ Public Class BarChartAutoContentsViewModel
                 ' OrderedData.
                 ChartItems.Add(New ChartItem With {
                     .Name = xcolumn,
-                    .Value1 = chartValue
+                    .Value1 = chartValue,
+                    .Row = row
                 })
-                ChartRows.Add(row)
             End If
         Next
     End Sub
@@ -125,7 +122,7 @@ Public Class BarChartAutoContentsViewModel
         Dim labels As String = String.Join(",", ChartItems.Select(Function(item) JsonConvert.ToString(item.Name, """"c, StringEscapeHandling.EscapeHtml)))
         Dim argments As String = String.Join(",", ChartItems.Select(Function(item) item.Value1))
         ' Colours are computed from the rows that gave the bars, in their sorted order.
-        Dim backgroundColor As String = Me.ViewContents.GetChartSeriesColors(ChartRows).GetJSRGBA()
+        Dim backgroundColor As String = Me.ViewContents.GetChartSeriesColors(ChartItems.Select(Function(item) item.Row)).GetJSRGBA()
         Dim sb As New StringBuilder()
         sb.AppendLine("{")
         sb.AppendLine("    labels: [{0}],", labels)

@@ -10,11 +10,9 @@ Imports Models
 Public Class ColumnChartAutoContentsViewModel
     Inherits ChartBaseAutoContentsViewModel
     Private ChartItems As New List(Of ChartItem)
-    ''' <summary>The rows that gave the bars, in the same order; the bar colours are read from them.</summary>
-    Private ChartRows As New List(Of Dictionary(Of String, String))
     ''' <summary>
-    ''' Rows in display order. Both the bars and their rows are read from here, so they follow
-    ''' the same order.
+    ''' Rows in display order. Both the bars and the series colours are read from here, so they
+    ''' follow the same order.
     ''' </summary>
     Private OrderedData As IEnumerable(Of Dictionary(Of String, String))
 
@@ -57,7 +55,6 @@ Public Class ColumnChartAutoContentsViewModel
         Dim dependentColumnName = String.Empty
         ' Cleared so that repeated binds replace the bars instead of adding to them.
         Me.ChartItems.Clear()
-        Me.ChartRows.Clear()
 
         If Not IsNothing(Me.ViewContents.DependentValuePathBindSetting.BindColmun) Then
             dependentColumnName = Me.ViewContents.DependentValuePathBindSetting.BindColmun.ColumnName
@@ -80,8 +77,8 @@ Public Class ColumnChartAutoContentsViewModel
 
                 ChartItems.Add(New ChartItem() With
                               {.Name = independentColumnValue,
-                               .Value1 = Value})
-                Me.ChartRows.Add(row)
+                               .Value1 = Value,
+                               .Row = row})
             End If
         Next
     End Sub
@@ -122,7 +119,7 @@ Public Class ColumnChartAutoContentsViewModel
         Dim labels As String = String.Join(",", Me.ChartItems.Select(Function(item) ToJSStringLiteral(item.Name)))
         Dim values = String.Join(",", Me.ChartItems.Select(Function(item) item.Value1))
 
-        Dim rowData As String = Me.ViewContents.GetChartSeriesColors(Me.ChartRows).GetJSRGBA()
+        Dim rowData As String = Me.ViewContents.GetChartSeriesColors(Me.ChartItems.Select(Function(item) item.Row)).GetJSRGBA()
         Dim js As New Text.StringBuilder()
         js.AppendLine("{")
         js.AppendLine("    labels: [{0}],", labels)

@@ -25,7 +25,6 @@ Public Class DataGridAutoContentsViewModel
     Private ReadOnly TH_TAG As String = "<th style=""font-size: {0}px; font-family: {1}; font-weight: {2}; color: {3}; background-color: {4}"">{5}</th>"
     Private ReadOnly TR_TAG As String = "<tr style=""background-color: {0}; color: {1};"">{2}</tr>"
     Private ReadOnly TD_TAG As String = "<td class=""{0}"" style=""font-size: {1}px; font-family: {2}; font-weight: {3};"">{4}</td>"
-    Private TableData As IEnumerable(Of Dictionary(Of String, String))
 
     Public Sub New(viewContents As ViewContents, viewParts As ViewParts)
         MyBase.New(viewContents, viewParts)
@@ -33,11 +32,10 @@ Public Class DataGridAutoContentsViewModel
 
 
     ''' <summary>
-    ''' The base class and TableData keep the rows in incoming order. Only GridTable is sorted.
+    ''' The base class keeps the rows in incoming order. Only GridTable is sorted.
     ''' </summary>
     Public Overrides Sub SetBindDatas(datas As IEnumerable(Of Dictionary(Of String, String)))
         MyBase.SetBindDatas(datas)
-        Me.TableData = datas
         If Not IsNothing(ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any() Then
             Dim dic = datas.First()
 
@@ -230,7 +228,7 @@ Public Class DataGridAutoContentsViewModel
     Public ReadOnly Property AutoPositionIndex As Integer
         Get
             ' Computed from the rows in displayed order, after any sort.
-            Return Me.ViewContents.GetAutoPositionStartIndex(Me.GridTable.AsEnumerable().Select(Function(r) Me.GridTable.Columns.Cast(Of DataColumn)().ToDictionary(Function(c) c.ColumnName, Function(c) Convert.ToString(r(c)))))
+            Return Me.ViewContents.GetAutoPositionStartIndex(Me.GridTable.ToDictionaries())
         End Get
     End Property
     Public ReadOnly Property UseAutoPosition As Boolean

@@ -119,4 +119,12 @@ Module Extensions
         End If
     End Function
 
+    ''' <summary>
+    ''' The table's rows as records again, in table order; a null cell gives Nothing.
+    ''' </summary>
+    <Extension()>
+    Public Function ToDictionaries(table As DataTable) As List(Of Dictionary(Of String, String))
+        Return table.AsEnumerable().Select(Function(r) table.Columns.Cast(Of DataColumn)().ToDictionary(Function(c) c.ColumnName, Function(c) r.Field(Of Object)(c)?.ToString())).ToList()
+    End Function
+
 End Module

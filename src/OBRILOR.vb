@@ -50,13 +50,14 @@ Public Class OBRILOR
             If autoOutputs.All(Function(o) IsNothing(o.AutoView)) Then
                 Throw New Exception("オートビュー設定が存在しません")
             End If
+            Dim viewOutputs = autoOutputs.Where(Function(o) Not IsNothing(o.AutoView)).ToList()
 
             Logger.Debug($"Begin Initialize Elapsed Time={sw.ElapsedMilliseconds}ms")
-            Initialize(autoOutputs.FirstOrDefault.OutputPath, autoOutputs.Select(Function(ao) ao.AutoView).Where(Function(av) Not IsNothing(av)).Distinct.ToList)
+            Initialize(autoOutputs.FirstOrDefault.OutputPath, viewOutputs.Select(Function(ao) ao.AutoView).Distinct.ToList)
             Logger.Debug($"Complete Initialize Elapsed Time={sw.ElapsedMilliseconds}ms")
 
             Logger.Debug($"Begin Create Outputer Elapsed Time={sw.ElapsedMilliseconds}ms")
-            For Each autoOutput In autoOutputs.Where(Function(ao) Not IsNothing(ao.AutoView))
+            For Each autoOutput In viewOutputs
                 For Each autoViewConfig In autoOutput.AutoView.AutoViewConfigs
                     AutoOutputers.Add(New AutoOutputer(autoViewConfig, autoOutput.OutputPath))
                 Next

@@ -27,4 +27,9 @@ Public Class ChartItem
     ''' <returns>値1</returns>
     Public Property Value1() As Double?
 
+    ''' <summary>
+    ''' The bound row the item came from; chart colours are read from it.
+    ''' </summary>
+    Public Property Row() As Dictionary(Of String, String)
+
 End Class

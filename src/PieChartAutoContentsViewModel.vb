@@ -4,8 +4,6 @@ Public Class PieChartAutoContentsViewModel
     Inherits ChartBaseAutoContentsViewModel
 
     Private ChartItems As New List(Of ChartItem)
-    ''' <summary>The rows that gave the slices, in the same order; the slice colours are read from them.</summary>
-    Private ChartRows As New List(Of Dictionary(Of String, String))
     Private OrderedData As IEnumerable(Of Dictionary(Of String, String))
 
     Public Sub New(viewContents As Models.ViewContents, viewParts As Models.ViewParts)
@@ -38,7 +36,6 @@ Public Class PieChartAutoContentsViewModel
         If Not IsNothing(ViewContents.DependentValuePathBindSetting.BindColmun) Then valueBinding = ViewContents.DependentValuePathBindSetting.BindColmun.ColumnName
         ' Cleared so that repeated binding does not add to earlier items.
         ChartItems.Clear()
-        ChartRows.Clear()
         For Each taget In OrderedData
             Dim nameValue As String = String.Empty
             Dim valueValue As String = String.Empty
@@ -47,8 +44,7 @@ Public Class PieChartAutoContentsViewModel
             If taget.TryGetValue(nameBinding, nameValue) AndAlso taget.TryGetValue(valueBinding, valueValue) Then
                 Dim value As Double = 0
                 Double.TryParse(valueValue, value)
-                ChartItems.Add(New ChartItem With {.Name = nameValue, .Value1 = value})
-                ChartRows.Add(taget)
+                ChartItems.Add(New ChartItem With {.Name = nameValue, .Value1 = value, .Row = taget})
             End If
         Next
     End Sub
@@ -72,7 +68,7 @@ Public Class PieChartAutoContentsViewModel
         sb.AppendLine("    datasets : [{")
         sb.AppendLine("        data: [{0}],", String.Join(",", {datas}))
         ' Colours come from the rows that gave the slices, so they line up with them.
-        sb.AppendLine("        backgroundColor: [{0}]", String.Join(",", CreateColorPalletes(ChartRows).Select(Function(c) $"'{GetJSRGBA(c)}'")))
+        sb.AppendLine("        backgroundColor: [{0}]", String.Join(",", CreateColorPalletes(ChartItems.Select(Function(x) x.Row)).Select(Function(c) $"'{GetJSRGBA(c)}'")))
         sb.AppendLine("    }]")
         sb.AppendLine("};")
         sb.AppendLine("var chartData = {")

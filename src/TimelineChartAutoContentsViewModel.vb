@@ -68,7 +68,6 @@ Public Class TimelineChartAutoContentsViewModel
     ''' </summary>
     Public Overrides Sub SetBindDatas(datas As IEnumerable(Of Dictionary(Of String, String)))
         MyBase.SetBindDatas(datas)
-        TableData = datas
 
         Dim dv As DataView
         If Not IsNothing(ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any() Then
@@ -87,7 +86,7 @@ Public Class TimelineChartAutoContentsViewModel
 
         Datatable = dv.ToTable()
         ' The chart draws the rows in the table's order, sorted or not.
-        TableData = Datatable.AsEnumerable().Select(Function(r) Datatable.Columns.Cast(Of DataColumn)().ToDictionary(Function(c) c.ColumnName, Function(c) r.Field(Of Object)(c)?.ToString())).ToList()
+        TableData = Datatable.ToDictionaries()
     End Sub
 
     ''' <summary>
