@@ -30,16 +30,16 @@ Public Class AutoPartsListViewModel
     ''' <remarks></remarks>
     Private Sub Initialize()
         '行数
-        Dim xlength As Integer = CInt(Fix(Height / OriginalHeight))
+        Dim rowCount As Integer = CInt(Fix(Height / OriginalHeight))
         '列数
-        Dim ylength As Integer = CInt(Fix(Width / OriginalWidth))
+        Dim columnCount As Integer = CInt(Fix(Width / OriginalWidth))
 
         '単位幅高さ
-        Dim unitHeight As Double = CDbl(Height / xlength)
+        Dim unitHeight As Double = Height / rowCount
         ' Counts are truncated. Height 300 with OriginalHeight 100 gives 3 rows of 100, while
         ' Width 250 with OriginalWidth 100 gives 2 columns of 125, so leftover space is spread
         ' over the cells.
-        Dim unitWidth As Double = CDbl(Width / ylength)
+        Dim unitWidth As Double = Width / columnCount
 
         'Infinity対応
         unitHeight = If(Not Double.IsInfinity(unitHeight), unitHeight, 0)
@@ -53,24 +53,24 @@ Public Class AutoPartsListViewModel
 
         Dim newViewContents As New List(Of AutoContentsViewModelBase)()
 
-        Dim newPartsItems(xlength - 1, ylength - 1) As List(Of AutoContentsViewModelBase)
-        For Each x As Integer In Enumerable.Range(0, xlength)
-            For Each y As Integer In Enumerable.Range(0, ylength)
+        Dim newPartsItems(rowCount - 1, columnCount - 1) As List(Of AutoContentsViewModelBase)
+        For Each row As Integer In Enumerable.Range(0, rowCount)
+            For Each column As Integer In Enumerable.Range(0, columnCount)
                 'コンテンツごとにループ
                 For Each originContent As AutoContentsViewModelBase In originContents
                     Dim newContent As AutoContentsViewModelBase = DirectCast(originContent.Clone(), AutoContentsViewModelBase)
                     ' Each cell's copy is shifted from the template position, so Top 10 in row 2
                     ' with unitHeight 100 becomes 210. CInt rounds the result to a whole number.
-                    newContent.ViewContents.Top = CInt(originContent.ViewContents.Top + (unitHeight * x))
-                    newContent.ViewContents.Left = CInt(originContent.ViewContents.Left + (unitWidth * y))
+                    newContent.ViewContents.Top = CInt(originContent.ViewContents.Top + (unitHeight * row))
+                    newContent.ViewContents.Left = CInt(originContent.ViewContents.Left + (unitWidth * column))
                     newViewContents.Add(newContent)
 
                     ' Cell lists are created on first use, so a cell stays Nothing when the
                     ' template has no contents.
-                    If IsNothing(newPartsItems(x, y)) Then
-                        newPartsItems(x, y) = New List(Of AutoContentsViewModelBase)()
+                    If IsNothing(newPartsItems(row, column)) Then
+                        newPartsItems(row, column) = New List(Of AutoContentsViewModelBase)()
                     End If
-                    newPartsItems(x, y).Add(newContent)
+                    newPartsItems(row, column).Add(newContent)
                 Next
             Next
         Next
@@ -118,86 +118,80 @@ Public Class AutoPartsListViewModel
     ''' <remarks></remarks>
     Public Overrides Sub RefreshResource(ByVal parameter As List(Of Parameter))
         ' Rows are fetched once per refresh and are consumed as cells claim them.
-        Dim rules1 As List(Of Dictionary(Of String, String)) = ResourceDataDatastoreService.GetResources(ViewParts.Resource, False).ToList()
+        Dim resourceDataList As List(Of Dictionary(Of String, String)) = ResourceDataDatastoreService.GetResources(ViewParts.Resource, False).ToList()
 
-        ' A 2D array is enumerated row by row, so index is the flattened cell number and cells
-        ' claim rows in reading order.
-        For Each row_rows In PartsItems.Cast(Of List(Of AutoContentsViewModelBase)).Select(Function(value, index) New With {value, index})
-            Dim row As Integer = row_rows.index
-            Dim rows As List(Of AutoContentsViewModelBase) = row_rows.value
-
-            Dim uniqueKeys1 As Boolean = ViewParts.UniqueKey.Any(Function(c) Not String.IsNullOrEmpty(c.Value))
-
+        ' A 2D array is enumerated row by row, so cells claim rows in reading order.
+        For Each cellContents In PartsItems.Cast(Of List(Of AutoContentsViewModelBase))
             ' A cell of a template without contents stays Nothing and has nothing to bind.
-            If Not IsNothing(rules1) AndAlso Not IsNothing(rows) Then
-                Dim selectRuleKey As Dictionary(Of String, String) = Nothing
+            If Not IsNothing(resourceDataList) AndAlso Not IsNothing(cellContents) Then
+                Dim resourceData As Dictionary(Of String, String) = Nothing
                 If Not IsNothing(Resource) AndAlso Resource.ColumnDefinitions.Any(Function(c) c.Key) Then
-                    For Each rn As Dictionary(Of String, String) In rules1
-                        Dim uniqueKeyCheck1 As Boolean = ViewParts.UniqueKey.Select(Function(c)
-                                                                                        Dim ve As String = Nothing
-                                                                                        rn.TryGetValue(c.ColumnDefinition.ColumnName, ve)
+                    For Each rowData As Dictionary(Of String, String) In resourceDataList
+                        Dim isMatch As Boolean = ViewParts.UniqueKey.Select(Function(c)
+                                                                                Dim value As String = Nothing
+                                                                                rowData.TryGetValue(c.ColumnDefinition.ColumnName, value)
 
-                                                                                        Return New With {.UniqueKey = c, .Value = ve}
-                                                                                    End Function).All(
-                                                                        Function(d)
-                                                                            ' A key with an empty value matches any row. A
-                                                                            ' parameter key is tested against the request
-                                                                            ' parameters, and any other key needs an exact
-                                                                            ' match. A row without the key's column yields
-                                                                            ' Nothing for it.
-                                                                            Return String.IsNullOrEmpty(d.UniqueKey.Value) OrElse _
-                                                                                   If(d.UniqueKey.IsParameter, d.UniqueKey.IsMatchParameter(d.Value, parameter), d.Value = d.UniqueKey.Value)
-                                                                        End Function)
-                        If uniqueKeyCheck1 Then
-                            selectRuleKey = rn
+                                                                                Return New With {.UniqueKey = c, .Value = value}
+                                                                            End Function).All(
+                                                                Function(d)
+                                                                    ' A key with an empty value matches any row. A
+                                                                    ' parameter key is tested against the request
+                                                                    ' parameters, and any other key needs an exact
+                                                                    ' match. A row without the key's column yields
+                                                                    ' Nothing for it.
+                                                                    Return String.IsNullOrEmpty(d.UniqueKey.Value) OrElse _
+                                                                           If(d.UniqueKey.IsParameter, d.UniqueKey.IsMatchParameter(d.Value, parameter), d.Value = d.UniqueKey.Value)
+                                                                End Function)
+                        If isMatch Then
+                            resourceData = rowData
                             ' The claimed row is removed so that the next cell takes the next
                             ' match. Exit For must follow at once, because the list has just
                             ' changed under the loop.
-                            rules1.Remove(selectRuleKey)
+                            resourceDataList.Remove(resourceData)
                             Exit For
                         End If
                     Next
                 Else
                     ' Without key columns every cell gets the first row and nothing is removed.
-                    selectRuleKey = rules1.FirstOrDefault()
+                    resourceData = resourceDataList.FirstOrDefault()
                 End If
 
-                For Each col As AutoContentsViewModelBase In rows
-                    ' selectRuleKey is Nothing when no row matched, which hides the cell.
-                    col.SetBindData(selectRuleKey)
+                For Each content As AutoContentsViewModelBase In cellContents
+                    ' resourceData is Nothing when no row matched, which hides the cell.
+                    content.SetBindData(resourceData)
                 Next
 
                 ' 行ごとにコンテンツにデータを設定
-                Dim selectRuleKeys As New List(Of Dictionary(Of String, String))()
+                Dim resourceDatas As New List(Of Dictionary(Of String, String))()
                 If Not IsNothing(Resource) AndAlso Resource.ColumnDefinitions.Any(Function(c) c.Key) Then
                     ' This second pass sees only rows not yet claimed, so it excludes the row just
                     ' taken by this cell.
-                    For Each rn As Dictionary(Of String, String) In rules1
-                        Dim uniqueKeyCheck1 As Boolean = ViewParts.UniqueKey.Select(Function(c)
-                                                                                        Dim ve As String = Nothing
-                                                                                        rn.TryGetValue(c.ColumnDefinition.ColumnName, ve)
+                    For Each rowData As Dictionary(Of String, String) In resourceDataList
+                        Dim isMatch As Boolean = ViewParts.UniqueKey.Select(Function(c)
+                                                                                Dim value As String = Nothing
+                                                                                rowData.TryGetValue(c.ColumnDefinition.ColumnName, value)
 
-                                                                                        Return New With {.UniqueKey = c, .Value = ve}
-                                                                                    End Function).All(
-                                                                        Function(d)
-                                                                            ' IIf evaluates both arguments, so IsMatchParameter
-                                                                            ' runs for every non-empty key even where only the
-                                                                            ' equality result is used.
-                                                                            Return String.IsNullOrEmpty(d.UniqueKey.Value) OrElse _
-                                                                                   CBool(IIf(d.UniqueKey.IsParameter, d.UniqueKey.IsMatchParameter(d.Value, parameter), d.Value = d.UniqueKey.Value))
-                                                                        End Function)
-                        If uniqueKeyCheck1 Then
-                            selectRuleKeys.Add(rn)
+                                                                                Return New With {.UniqueKey = c, .Value = value}
+                                                                            End Function).All(
+                                                                Function(d)
+                                                                    ' IIf evaluates both arguments, so IsMatchParameter
+                                                                    ' runs for every non-empty key even where only the
+                                                                    ' equality result is used.
+                                                                    Return String.IsNullOrEmpty(d.UniqueKey.Value) OrElse _
+                                                                           CBool(IIf(d.UniqueKey.IsParameter, d.UniqueKey.IsMatchParameter(d.Value, parameter), d.Value = d.UniqueKey.Value))
+                                                                End Function)
+                        If isMatch Then
+                            resourceDatas.Add(rowData)
                         End If
                     Next
                 Else
                     ' ToList gives each cell its own list, while the row dictionaries themselves
                     ' are shared.
-                    selectRuleKeys = rules1.ToList()
+                    resourceDatas = resourceDataList.ToList()
                 End If
 
-                For Each col As AutoContentsViewModelBase In rows
-                    col.SetBindDatas(selectRuleKeys)
+                For Each content As AutoContentsViewModelBase In cellContents
+                    content.SetBindDatas(resourceDatas)
                 Next
             End If
         Next
