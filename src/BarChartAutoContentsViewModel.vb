@@ -35,9 +35,9 @@ Public Class BarChartAutoContentsViewModel
         ' Sorting happens only when a sort column is bound, there is at least one row, and the
         ' first row contains that column. Otherwise the input order stands.
         If Not IsNothing(ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any Then
-            Dim v As String
+            Dim value As String = Nothing
             Dim dic = datas.First()
-            If dic.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, v) Then
+            If dic.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, value) Then
                 Dim sortColumnName = ViewContents.SortBindSetting.BindColmun.ColumnName
                 ' A true OrderBindSetting.DefaultValue means ascending; anything else means
                 ' descending.
@@ -120,14 +120,14 @@ Public Class BarChartAutoContentsViewModel
         ' Names are emitted as JSON strings with HTML escaping, so quotes, < or > in a label
         ' cannot end the string or a surrounding script tag.
         Dim labels As String = String.Join(",", ChartItems.Select(Function(item) JsonConvert.ToString(item.Name, """"c, StringEscapeHandling.EscapeHtml)))
-        Dim argments As String = String.Join(",", ChartItems.Select(Function(item) item.Value1))
+        Dim values As String = String.Join(",", ChartItems.Select(Function(item) item.Value1))
         ' Colours are computed from the rows that gave the bars, in their sorted order.
         Dim backgroundColor As String = Me.ViewContents.GetChartSeriesColors(ChartItems.Select(Function(item) item.Row)).GetJSRGBA()
         Dim sb As New StringBuilder()
         sb.AppendLine("{")
         sb.AppendLine("    labels: [{0}],", labels)
         sb.AppendLine("    datasets: [{")
-        sb.AppendLine(String.Format("         data:[{0}],", argments))
+        sb.AppendLine("         data:[{0}],", values)
         sb.AppendLine("         backgroundColor: {0}", backgroundColor)
         sb.AppendLine("     }]")
         sb.AppendLine("}")

@@ -29,14 +29,13 @@ Public Class ColumnChartAutoContentsViewModel
         ' The default is a materialised copy in the incoming order. It is replaced below only when
         ' a sort is possible.
         Me.OrderedData = datas.Select(Function(dic) New Dictionary(Of String, String)(dic)).ToArray()
-        Dim data = datas
         ' Sorting needs a bound sort column and at least one row. Only the first row is checked
         ' for the column. If it lacks the column, every row keeps its incoming order.
-        If Not IsNothing(Me.ViewContents.SortBindSetting.BindColmun) AndAlso data.Any() Then
-            Dim dic = data.First()
+        If Not IsNothing(Me.ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any() Then
+            Dim dic = datas.First()
 
-            Dim value0 As String = Nothing
-            If dic.TryGetValue(Me.ViewContents.SortBindSetting.BindColmun.ColumnName, value0) Then
+            Dim value As String = Nothing
+            If dic.TryGetValue(Me.ViewContents.SortBindSetting.BindColmun.ColumnName, value) Then
 
                 Dim columnName = Me.ViewContents.SortBindSetting.BindColmun.ColumnName
                 ' A setting that converts to True sorts ascending. Anything converting to False,
@@ -44,7 +43,7 @@ Public Class ColumnChartAutoContentsViewModel
                 Dim order As String = If(CType(Me.ViewContents.OrderBindSetting.DefaultValue, Boolean), "ASC", "DESC")
                 ' Values are compared as strings, not numbers, so ascending puts "10" before "9".
                 ' A row without the column sorts as Nothing, which comes first when ascending.
-                Me.OrderedData = If(order = "ASC", data.OrderBy(Function(d) d.FirstOrDefault(Function(c) c.Key = columnName).Value), data.OrderByDescending(Function(d) d.FirstOrDefault(Function(c) c.Key = columnName).Value))
+                Me.OrderedData = If(order = "ASC", datas.OrderBy(Function(d) d.FirstOrDefault(Function(c) c.Key = columnName).Value), datas.OrderByDescending(Function(d) d.FirstOrDefault(Function(c) c.Key = columnName).Value))
             End If
         End If
 
@@ -67,17 +66,17 @@ Public Class ColumnChartAutoContentsViewModel
         For Each row In Me.OrderedData
             Dim independentColumnValue = String.Empty
             Dim dependentColumnValue = String.Empty
-            Dim Value As Double
+            Dim value As Double
 
             ' A row becomes a bar only if it has both columns and its value parses as a Double in
             ' the current culture. Other rows are dropped, so labels and values stay paired.
             If row.TryGetValue(independentColumnName, independentColumnValue) AndAlso
                row.TryGetValue(dependentColumnName, dependentColumnValue) AndAlso
-               Double.TryParse(dependentColumnValue, Value) Then
+               Double.TryParse(dependentColumnValue, value) Then
 
                 ChartItems.Add(New ChartItem() With
                               {.Name = independentColumnValue,
-                               .Value1 = Value,
+                               .Value1 = value,
                                .Row = row})
             End If
         Next
@@ -119,13 +118,13 @@ Public Class ColumnChartAutoContentsViewModel
         Dim labels As String = String.Join(",", Me.ChartItems.Select(Function(item) ToJSStringLiteral(item.Name)))
         Dim values = String.Join(",", Me.ChartItems.Select(Function(item) item.Value1))
 
-        Dim rowData As String = Me.ViewContents.GetChartSeriesColors(Me.ChartItems.Select(Function(item) item.Row)).GetJSRGBA()
+        Dim backgroundColor As String = Me.ViewContents.GetChartSeriesColors(Me.ChartItems.Select(Function(item) item.Row)).GetJSRGBA()
         Dim js As New Text.StringBuilder()
         js.AppendLine("{")
         js.AppendLine("    labels: [{0}],", labels)
         js.AppendLine("    datasets: [{")
         js.AppendLine($"         data:[{values}],")
-        js.AppendLine("         backgroundColor: {0}", rowData)
+        js.AppendLine("         backgroundColor: {0}", backgroundColor)
         js.AppendLine("     }]")
         js.AppendLine("}")
 

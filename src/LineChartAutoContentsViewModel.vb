@@ -18,13 +18,13 @@ Public Class LineChartAutoContentsViewModel
     Public ReadOnly Property Maximum2Value As Double?
         Get
             ' Nothing here means the second scale's maximum is taken from the data.
-            Return MyBase.ViewContents.GetMaximum2(Of Double?)(BindData)
+            Return ViewContents.GetMaximum2(Of Double?)(BindData)
         End Get
     End Property
 
     Public ReadOnly Property Minimum2Value As Double?
         Get
-            Return MyBase.ViewContents.GetMinimum2(Of Double?)(BindData)
+            Return ViewContents.GetMinimum2(Of Double?)(BindData)
         End Get
     End Property
 
@@ -43,8 +43,8 @@ Public Class LineChartAutoContentsViewModel
     Public ReadOnly Property ChartType2 As ViewParts.ChartType
         Get
             Dim value = ViewContents.GetChartType2(Of ViewParts.ChartType?)(BindData)
-            ' An unset type falls back to the enum member with value 0.
-            If Not value.HasValue Then Return CType(0, ViewParts.ChartType)
+            ' An unset type falls back to Line.
+            If Not value.HasValue Then Return ViewParts.ChartType.Line
             Return value.Value
         End Get
     End Property
@@ -79,27 +79,27 @@ Public Class LineChartAutoContentsViewModel
         MyBase.SetBindDatas(OrderedData)
 
         'データ--------------------------------------------------------------------------------
-        Dim [independent] As String = String.Empty
-        Dim [dependent] As String = String.Empty
-        Dim [dependent2] As String = String.Empty
+        Dim independent As String = String.Empty
+        Dim dependent As String = String.Empty
+        Dim dependent2 As String = String.Empty
         'X軸
         If Not IsNothing(ViewContents.DependentValuePathBindSetting.BindColmun) Then
-            [dependent] = ViewContents.DependentValuePathBindSetting.BindColmun.ColumnName
+            dependent = ViewContents.DependentValuePathBindSetting.BindColmun.ColumnName
         End If
         If Not IsNothing(ViewContents.DependentValuePath2BindSetting.BindColmun) Then
-            [dependent2] = ViewContents.DependentValuePath2BindSetting.BindColmun.ColumnName
+            dependent2 = ViewContents.DependentValuePath2BindSetting.BindColmun.ColumnName
         End If
         'Y軸
         If Not IsNothing(ViewContents.IndependentValuePathBindSetting.BindColmun) Then
             'ラベル
-            [independent] = ViewContents.IndependentValuePathBindSetting.BindColmun.ColumnName
+            independent = ViewContents.IndependentValuePathBindSetting.BindColmun.ColumnName
         End If
         ' Clearing keeps repeated calls from piling up series. Series 1 is always added, even when
         ' empty, and series 2 is added only when a second value column is set.
         ChartItems.Clear
-        ChartItems.Add(ConvertToChartItems(Me.OrderedData, [independent], [dependent]))
-        If Not String.IsNullOrEmpty([dependent2]) Then
-            ChartItems.Add(ConvertToChartItems(Me.OrderedData, [independent], [dependent2]))
+        ChartItems.Add(ConvertToChartItems(Me.OrderedData, independent, dependent))
+        If Not String.IsNullOrEmpty(dependent2) Then
+            ChartItems.Add(ConvertToChartItems(Me.OrderedData, independent, dependent2))
         End If
 
     End Sub
@@ -119,9 +119,9 @@ Public Class LineChartAutoContentsViewModel
         ' A HorizontalBar setting makes the chart type 'bar' overall and gives each series its own
         ' y-scale.
         Dim isHorizontalBar = ChartType2 = ViewParts.ChartType.HorizontalBar
-        Dim displayVisibleXAsixLabelTicks As Boolean = ViewContents.IsVisibleXAsixLabelTicks(BindData)
+        Dim displayXAxisLabelTicks As Boolean = ViewContents.IsVisibleXAsixLabelTicks(BindData)
         'グラフオプション
-        Dim displayLrgend As Boolean = ViewContents.IsDisplayChartLegend(BindData)
+        Dim displayLegend As Boolean = ViewContents.IsDisplayChartLegend(BindData)
         Dim legendFontSize As Double = ViewContents.GetLegendFontSize
         Dim tooltipFontSize As Double = ViewContents.GetTooltipFontSize
 
@@ -143,7 +143,7 @@ Public Class LineChartAutoContentsViewModel
 
         js.AppendLine("      options: {")
         js.AppendLine("          legend: { ")
-        js.AppendLine("             display: {0}, ", displayLrgend.ToJSString)
+        js.AppendLine("             display: {0}, ", displayLegend.ToJSString)
         js.AppendLine("             labels: { ")
         js.AppendLine("                 fontSize: {0} ", legendFontSize)
         js.AppendLine("             }, ")
@@ -185,7 +185,7 @@ Public Class LineChartAutoContentsViewModel
             js.AppendLine("                  ticks: {")
             ' AppendFormat adds no line break, so this property shares a line with autoSkip. The
             ' trailing comma keeps the object literal valid.
-            js.AppendFormat("            display: {0},", displayVisibleXAsixLabelTicks.ToString.ToLower)
+            js.AppendFormat("            display: {0},", displayXAxisLabelTicks.ToString.ToLower)
             js.AppendLine("                      autoSkip: {0},",
                                                 Me.IsTickLabelAutoSkip)
             js.AppendLine("                      fontSize: {0},",
@@ -208,7 +208,7 @@ Public Class LineChartAutoContentsViewModel
             js.AppendLine("                      zeroLineWidth: 1")
             js.AppendLine("                  },")
             js.AppendLine("                  ticks: {")
-            js.AppendFormat("            display: {0},", displayVisibleXAsixLabelTicks.ToString.ToLower)
+            js.AppendFormat("            display: {0},", displayXAxisLabelTicks.ToString.ToLower)
             js.AppendLine("                      autoSkip: {0},",
                                                 Me.IsTickLabelAutoSkip)
             js.AppendLine("                      fontSize: {0},",
@@ -252,14 +252,14 @@ Public Class LineChartAutoContentsViewModel
         ' Rows missing the label column or the value column are skipped. Because of this, the two
         ' series can differ in length from each other.
         For Each dic In datas
-            Dim keyValue As String = String.Empty
-            Dim labelValue As String = String.Empty
+            Dim label As String = String.Empty
+            Dim value As String = String.Empty
             'X軸
-            If dic.TryGetValue(independentValuePath, keyValue) AndAlso
-               dic.TryGetValue(dependentValuePath, labelValue) Then
+            If dic.TryGetValue(independentValuePath, label) AndAlso
+               dic.TryGetValue(dependentValuePath, value) Then
 
                 'グラフ要素の追加
-                items.Add(GetChartItem(keyValue, labelValue))
+                items.Add(GetChartItem(label, value))
             End If
         Next
         Return items

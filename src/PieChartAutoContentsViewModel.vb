@@ -36,15 +36,15 @@ Public Class PieChartAutoContentsViewModel
         If Not IsNothing(ViewContents.DependentValuePathBindSetting.BindColmun) Then valueBinding = ViewContents.DependentValuePathBindSetting.BindColmun.ColumnName
         ' Cleared so that repeated binding does not add to earlier items.
         ChartItems.Clear()
-        For Each taget In OrderedData
+        For Each row In OrderedData
             Dim nameValue As String = String.Empty
-            Dim valueValue As String = String.Empty
+            Dim valueText As String = String.Empty
             ' Rows lacking either bound column are left out. A value that is not a number becomes
             ' 0, while "12.5" stays 12.5.
-            If taget.TryGetValue(nameBinding, nameValue) AndAlso taget.TryGetValue(valueBinding, valueValue) Then
+            If row.TryGetValue(nameBinding, nameValue) AndAlso row.TryGetValue(valueBinding, valueText) Then
                 Dim value As Double = 0
-                Double.TryParse(valueValue, value)
-                ChartItems.Add(New ChartItem With {.Name = nameValue, .Value1 = value, .Row = taget})
+                Double.TryParse(valueText, value)
+                ChartItems.Add(New ChartItem With {.Name = nameValue, .Value1 = value, .Row = row})
             End If
         Next
     End Sub
@@ -53,7 +53,7 @@ Public Class PieChartAutoContentsViewModel
         ' With no items, nothing is drawn and no canvas is added.
         If Not ChartItems.Any Then Return String.Empty
         Dim labels As String = String.Join(",", ChartItems.Select(Function(x) """" & EncodeJsString(x.Name) & """"))
-        Dim datas As String = String.Join(",", ChartItems.Select(Function(x) x.Value1))
+        Dim values As String = String.Join(",", ChartItems.Select(Function(x) x.Value1))
         Dim minValue As Integer? = If(MinimumValue.HasValue, CInt(MinimumValue.Value), ChartItems.Where(Function(x) x.Value1.HasValue).Min(Function(x) CInt(Math.Floor(x.Value1.Value))))
         Dim maxValue As Integer? = If(MaximumValue.HasValue, CInt(MaximumValue.Value), ChartItems.Where(Function(x) x.Value1.HasValue).Max(Function(x) CInt(Math.Ceiling(x.Value1.Value))))
         ' Padding from the view's edges places the pie in the part's box: view width 1920, Left
@@ -64,11 +64,11 @@ Public Class PieChartAutoContentsViewModel
         Dim tooltipFontSize As Double = ViewContents.GetTooltipFontSize
         Dim sb As New StringBuilder
         sb.AppendLine("var data = {")
-        sb.AppendLine("    labels : [{0}],", String.Join(",", {labels}))
+        sb.AppendLine("    labels : [{0}],", labels)
         sb.AppendLine("    datasets : [{")
-        sb.AppendLine("        data: [{0}],", String.Join(",", {datas}))
+        sb.AppendLine("        data: [{0}],", values)
         ' Colours come from the rows that gave the slices, so they line up with them.
-        sb.AppendLine("        backgroundColor: [{0}]", String.Join(",", CreateColorPalletes(ChartItems.Select(Function(x) x.Row)).Select(Function(c) $"'{GetJSRGBA(c)}'")))
+        sb.AppendLine("        backgroundColor: [{0}]", String.Join(",", CreateColorPalettes(ChartItems.Select(Function(x) x.Row)).Select(Function(c) $"'{GetJSRGBA(c)}'")))
         sb.AppendLine("    }]")
         sb.AppendLine("};")
         sb.AppendLine("var chartData = {")
@@ -114,14 +114,14 @@ Public Class PieChartAutoContentsViewModel
     ''' Rows with a Transparent fill take the next palette colour, and explicit fills use up no
     ''' palette entries. Fills red, transparent, transparent give red, palette 0, palette 1.
     ''' </summary>
-    Public Function CreateColorPalletes(datas As IEnumerable(Of Dictionary(Of String, String))) As IEnumerable(Of Windows.Media.Color)
+    Public Function CreateColorPalettes(datas As IEnumerable(Of Dictionary(Of String, String))) As IEnumerable(Of Windows.Media.Color)
         Dim colors As New List(Of Windows.Media.Color)
-        Dim pallete = Models.ColorPalettes.GetColors("mpn65", datas.Count)
+        Dim palette = Models.ColorPalettes.GetColors("mpn65", datas.Count)
         Dim index As Integer = 0
-        For Each taget In datas
-            Dim c = ViewContents.GetFill(taget)
+        For Each row In datas
+            Dim c = ViewContents.GetFill(row)
             If c = Windows.Media.Colors.Transparent Then
-                c = pallete(index)
+                c = palette(index)
                 index += 1
             End If
             colors.Add(c)

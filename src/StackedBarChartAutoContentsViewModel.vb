@@ -43,8 +43,8 @@ Public Class StackedBarChartAutoContentsViewModel
         ' compare as strings, so "10" sorts before "9". A row lacking the column sorts as Nothing.
         If Not IsNothing(ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any() Then
             Dim first = datas.First
-            Dim tmp As String = Nothing
-            If (first.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, tmp)) Then
+            Dim value As String = Nothing
+            If first.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, value) Then
                 Dim sortKey = ViewContents.SortBindSetting.BindColmun.ColumnName
                 ' DefaultValue True means ascending.
                 Dim sortDirection = If(ViewContents.OrderBindSetting.DefaultValue, "ASC", "DESC")
@@ -149,9 +149,9 @@ Public Class StackedBarChartAutoContentsViewModel
     End Function
 
     Private Function GenerateOption(left As Double, top As Double, right As Double, bottom As Double, min As Double?, max As Double?) As String
-        Dim disPlayLabelTicks = ViewContents.IsVisibleXAsixLabelTicks(BindData)
+        Dim displayLabelTicks = ViewContents.IsVisibleXAsixLabelTicks(BindData)
         Dim displayLegend = ViewContents.IsDisplayChartLegend(BindData)
-        Dim labelFontSize = ViewContents.GetLegendFontSize()
+        Dim legendFontSize = ViewContents.GetLegendFontSize()
         Dim tooltipFontSize = ViewContents.GetTooltipFontSize()
 
         Dim sb = New StringBuilder()
@@ -160,7 +160,7 @@ Public Class StackedBarChartAutoContentsViewModel
         sb.AppendLine("       display: {0}, ", displayLegend.ToJSString())
         sb.AppendLine("       labels: {")
         sb.AppendLine("         fontColor: '{0}',", ForegroundValue.GetJSRGBA())
-        sb.AppendLine("         fontSize: {0} ", labelFontSize)
+        sb.AppendLine("         fontSize: {0} ", legendFontSize)
         sb.AppendLine("       }")
         sb.AppendLine("   }, ")
         sb.AppendLine("   tooltips: { ")
@@ -184,7 +184,7 @@ Public Class StackedBarChartAutoContentsViewModel
         sb.AppendLine("   scales: {")
         sb.AppendLine("       xAxes: [{")
         sb.AppendLine("          ticks : {")
-        sb.AppendLine("            display: {0},", disPlayLabelTicks.ToJSString())
+        sb.AppendLine("            display: {0},", displayLabelTicks.ToJSString())
         sb.AppendLine("            fontSize: {0},", CInt(FontSizeValue))
         sb.AppendLine("            fontColor: '{0}',", ForegroundValue.GetJSRGBA())
         ' Axis limits are written only when set; otherwise Chart.js fits the axis to the data.

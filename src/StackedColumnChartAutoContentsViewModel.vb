@@ -23,7 +23,6 @@ Public Class StackedColumnChartAutoContentsViewModel
         ' dictionaries untouched.
         OrderedData = datas.Select(Function(dic) New Dictionary(Of String, String)(dic)).ToArray()
 
-        Dim desc As String
         ' Sorting happens only when a sort column is bound, there are rows, and the first row has
         ' that column. Otherwise the rows keep their input order.
         If Not IsNothing(ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any() Then
@@ -33,8 +32,8 @@ Public Class StackedColumnChartAutoContentsViewModel
                 Dim keyName = ViewContents.SortBindSetting.BindColmun.ColumnName
                 ' A true default value sorts ascending and a false one descending. The values are
                 ' compared as text, not as numbers.
-                desc = If(CBool(ViewContents.OrderBindSetting.DefaultValue), "ASC", "DESC")
-                If desc = "ASC" Then
+                Dim sortDirection = If(CBool(ViewContents.OrderBindSetting.DefaultValue), "ASC", "DESC")
+                If sortDirection = "ASC" Then
                     OrderedData = OrderedData _
                         .OrderBy(Function(d) d.FirstOrDefault(Function(c) c.Key = keyName).Value) _
                         .ToArray()
@@ -61,21 +60,21 @@ Public Class StackedColumnChartAutoContentsViewModel
     Public Overrides Function GetCreateJS(ByVal viewWidth As Integer, ByVal viewHeight As Integer) As String
         ' This is the space left to the right of the chart box, used as right padding. For
         ' example, 800 - (50 + 600) gives 150.
-        Dim vLine As Double = viewWidth - (Left + Width)
-        Dim hLine As Double = viewHeight - (Top + Height)
+        Dim paddingRight As Double = viewWidth - (Left + Width)
+        Dim paddingBottom As Double = viewHeight - (Top + Height)
         Dim js As New System.Text.StringBuilder()
         js.AppendLine("")
         js.AppendLine("(function() {")
         ' The template canvas is cloned and given an id tied to this view, so several charts can
         ' sit in the same container.
         js.AppendLine("  var cc = document.getElementById('chartCanvas').cloneNode(true);")
-        js.AppendLine("  cc.id = 'chartCanvas{0}';", DirectCast(ViewContents, EntityBase).ID)
+        js.AppendLine("  cc.id = 'chartCanvas{0}';", ViewContents.ID)
         js.AppendLine("  cDiv.appendChild(cc);")
 
         js.AppendLine("    var chart = new Chart(cc.getContext('2d'), {")
         js.AppendLine("        type: 'bar',")
         js.AppendLine("        data: {0},", GenerateData())
-        js.AppendLine("        options: {0}", GenerateOption(Left, Top, vLine, hLine, MinimumValue, MaximumValue))
+        js.AppendLine("        options: {0}", GenerateOption(Left, Top, paddingRight, paddingBottom, MinimumValue, MaximumValue))
         js.AppendLine("    });")
         js.AppendLine("})();")
         Return js.ToString()
@@ -85,7 +84,7 @@ Public Class StackedColumnChartAutoContentsViewModel
         Dim labelsTxt = String.Join(",", IndependentValues.Select(Function(item) """" & EncodeJSString(item) & """"))
         ' Series names come only from the first row's keys, so every row is expected to share
         ' them. With no rows, no datasets are produced.
-        Dim datasets = If(
+        Dim dataSetKeys = If(
             Not IsNothing(OrderedData) AndAlso OrderedData.Any(),
             OrderedData.FirstOrDefault().Keys.ToArray(),
             Enumerable.Empty(Of String)())
@@ -93,8 +92,8 @@ Public Class StackedColumnChartAutoContentsViewModel
         ' palette colour when others are hidden.
         Dim datasetsTxt = String.Join(
             ",",
-            datasets _
-                .Select(Function(key, index) GenerateDataset(key, datasets.Count, index)) _
+            dataSetKeys _
+                .Select(Function(key, index) GenerateDataset(key, dataSetKeys.Count, index)) _
                 .Where(Function(c) Not String.IsNullOrEmpty(c)))
 
         Dim js = New System.Text.StringBuilder()
@@ -109,7 +108,7 @@ Public Class StackedColumnChartAutoContentsViewModel
     ''' Returns Nothing for a column marked invisible, and the caller drops that result.
     ''' </summary>
     Private Function GenerateDataset(key As String, count As Integer, index As Integer) As String
-        Dim cp = _
+        Dim columnProperty = _
             If(
                 Not IsNothing(ViewContents.ViewContentsColumnProperties),
                 ViewContents.ViewContentsColumnProperties.FirstOrDefault(Function(c) c.ColumnDefinition.ColumnName = key),
@@ -126,12 +125,12 @@ Public Class StackedColumnChartAutoContentsViewModel
         ' A column with no property entry takes colour number index from a palette sized to the
         ' total column count.
         Dim fillColor =
-            If(IsNothing(cp),
+            If(IsNothing(columnProperty),
                ColorPalettes.GetColors("cb-Blues", count)(index),
-               cp.BackgroundColor
+               columnProperty.BackgroundColor
                )
 
-        If Not IsNothing(cp) AndAlso Not cp.IsVisible Then Return Nothing
+        If Not IsNothing(columnProperty) AndAlso Not columnProperty.IsVisible Then Return Nothing
 
         Dim js = New System.Text.StringBuilder()
         js.AppendLine("{")
@@ -145,7 +144,7 @@ Public Class StackedColumnChartAutoContentsViewModel
     Private Function GenerateOption(left As Double, top As Double, right As Double, bottom As Double, min As Double?, max As Double?) As String
 
         Dim isVisibleYAxisLabelTicks As Boolean = ViewContents.IsVisibleXAsixLabelTicks(BindData)
-        Dim isDispLegend As Boolean = ViewContents.IsDisplayChartLegend(BindData)
+        Dim displayLegend As Boolean = ViewContents.IsDisplayChartLegend(BindData)
         Dim legendFontSize As Double = ViewContents.GetLegendFontSize()
         Dim tooltipFontSize As Double = ViewContents.GetTooltipFontSize()
 
@@ -153,7 +152,7 @@ Public Class StackedColumnChartAutoContentsViewModel
         js.AppendLine("{")
         '《凡例の設定　start》
         js.AppendLine("   legend: { ")
-        js.AppendFormat("       display: {0}, ", isDispLegend.ToJSString)
+        js.AppendFormat("       display: {0}, ", displayLegend.ToJSString)
         js.AppendLine("       labels: {")
         js.AppendLine("         fontColor: '{0}',", ForegroundValue.GetJSRGBA())
         js.AppendLine("           fontSize: {0} ", legendFontSize)
