@@ -121,13 +121,13 @@ Public Class CameraAutoContentsViewModel
 
 
     Private Function BuildURL(url As String) As String
-        Dim _url = New Uri(url)
-        Dim _scheme = _url.Scheme
-        Dim _domain = String.Format("{0}:{1}", _url.Host, _url.Port)
+        Dim uri = New Uri(url)
+        Dim scheme = uri.Scheme
+        Dim domain = String.Format("{0}:{1}", uri.Host, uri.Port)
         If Me.IsDisplayControlPanel Then
-            Return String.Format(TemplateURLWithControlPanel, _scheme, _domain)
+            Return String.Format(TemplateURLWithControlPanel, scheme, domain)
         Else
-            Return String.Format(TemplateURLWithoutControlPanel, _scheme, _domain, DefaultResolution)
+            Return String.Format(TemplateURLWithoutControlPanel, scheme, domain, DefaultResolution)
         End If
     End Function
 End Class

@@ -39,10 +39,10 @@ Public Class DataGridAutoContentsViewModel
         If Not IsNothing(ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any() Then
             Dim dic = datas.First()
 
-            Dim value0 As String = Nothing
+            Dim value As String = Nothing
             ' Sorting needs a bound sort column, at least one row, and that column in the first
             ' row.
-            If dic.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, value0) Then
+            If dic.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, value) Then
                 Dim dataView As DataView = datas.ToDataTable({ViewContents.SortBindSetting.BindColmun.ColumnName}, Nothing, "").DefaultView
                 Dim order As String = If(CType(ViewContents.OrderBindSetting.DefaultValue, Boolean), "ASC", "DESC")
 

@@ -15,15 +15,15 @@ Public Class DiagnosticService
     Public Sub New()
         Me.Timer = New Timers.Timer(Interval.TotalMilliseconds)
         AddHandler Timer.Elapsed, Sub(sender, e)
-                                      Me.WriteDianostics()
+                                      Me.WriteDiagnostics()
                                   End Sub
-        Me.CollectItems = CreatePeformanceCounters()
+        Me.CollectItems = CreatePerformanceCounters()
     End Sub
 
     Public Sub Start()
         ' Logs one sample at once and then one every Interval; rate counters such as "% Processor
         ' Time" read 0 on their first NextValue.
-        Me.WriteDianostics()
+        Me.WriteDiagnostics()
         Me.Timer.Start()
     End Sub
 
@@ -39,13 +39,13 @@ Public Class DiagnosticService
     End Sub
 
 
-    Private Sub WriteDianostics()
+    Private Sub WriteDiagnostics()
         Dim diagnostic = (From counter As PerformanceCounter In CollectItems
                           Select New With {.Name = $"{counter.CategoryName}\{counter.CounterName}\{counter.InstanceName}", .Value = counter.NextValue()}).ToArray()
         logger.Information("{@Diagnostic}", New With {.Diagnostic = diagnostic})
     End Sub
 
-    Private Function CreatePeformanceCounters() As IEnumerable(Of PerformanceCounter)
+    Private Function CreatePerformanceCounters() As IEnumerable(Of PerformanceCounter)
         Dim items As New List(Of PerformanceCounter) From {New PerformanceCounter("Processor", "% Processor Time", "_Total"),
                     New PerformanceCounter("Memory", "Available Mbytes")}
         ' Resolved once at construction; the Process counters below stay bound to this instance

@@ -130,20 +130,20 @@ Public Class OBRILOR
             ' The default value is Base64 and is always saved as "{ID}.png" whatever its actual
             ' format.
             If Not String.IsNullOrEmpty(vc.ImageSourceBindSetting.DefaultValue) Then
-                Dim asd = Convert.FromBase64String(vc.ImageSourceBindSetting.DefaultValue)
-                IO.File.WriteAllBytes(IO.Path.Combine(imagedirect.FullName, $"{vc.ID}.png"), asd)
+                Dim imageBytes = Convert.FromBase64String(vc.ImageSourceBindSetting.DefaultValue)
+                IO.File.WriteAllBytes(IO.Path.Combine(imagedirect.FullName, $"{vc.ID}.png"), imageBytes)
             End If
         Next
 
-        For Each vc In (From c In autoViewConfigs
-                        Select c.View)
-            For Each ac In vc.ViewParts.SelectMany(Function(c) c.ViewContents
+        For Each outputView In (From c In autoViewConfigs
+                                Select c.View)
+            For Each ac In outputView.ViewParts.SelectMany(Function(c) c.ViewContents
                            ).Where(Function(c) c.ViewContentsType = ViewContents.ViewContentsTypes.AudioIcon)
                 Dim audioPath = ac.GetAudio.Path
                 If String.IsNullOrEmpty(audioPath) Then
-                    EventLog.WriteEntry($"{vc.Title}(ID={vc.ID})の音声設定で、パスが未指定です。", EventLogEntryType.Warning)
+                    EventLog.WriteEntry($"{outputView.Title}(ID={outputView.ID})の音声設定で、パスが未指定です。", EventLogEntryType.Warning)
                 ElseIf Not IO.File.Exists(audioPath) Then
-                    EventLog.WriteEntry($"{vc.Title}(ID={vc.ID})の音声ファイルが見つかりませんでした。 ファイルパス={audioPath}", EventLogEntryType.Error)
+                    EventLog.WriteEntry($"{outputView.Title}(ID={outputView.ID})の音声ファイルが見つかりませんでした。 ファイルパス={audioPath}", EventLogEntryType.Error)
                 Else
                     ' Audio is named by its source file name only, so two sources with the same
                     ' name overwrite each other.

@@ -77,17 +77,17 @@ Public Class Services
         End Get
     End Property
 
-    Private Shared _DiagnosticSerivce As DiagnosticService
+    Private Shared _DiagnosticService As DiagnosticService
     ''' <summary>
     ''' First access builds the performance counters; OnStart does this before its Try block, so an
     ''' error here is not caught by that handler.
     ''' </summary>
     Public Shared ReadOnly Property DiagnosticService As DiagnosticService
         Get
-            If IsNothing(_DiagnosticSerivce) Then
-                _DiagnosticSerivce = New DiagnosticService()
+            If IsNothing(_DiagnosticService) Then
+                _DiagnosticService = New DiagnosticService()
             End If
-            Return _DiagnosticSerivce
+            Return _DiagnosticService
         End Get
     End Property
 End Class

@@ -20,7 +20,6 @@ Public Class TextAutoContentsViewModel
     Private Function GetJSTemplate() As String
         Dim sb = New StringBuilder()
 
-        sb.Append("")
         sb.Append("(function() {" & vbLf)
         sb.Append("    var text = new createjs.Text('%TEXT%', '%FONT_STYLE% %FONT_WEIGHT% %FONT_SIZE%px ""%FONT_FAMILY%""', '%FONT_COLOR%');" & vbLf)
         sb.Append("    text.alpha = %ALPHA%;" & vbLf)
@@ -44,7 +43,6 @@ Public Class TextAutoContentsViewModel
     Private Function GetJSTemplateWithAnimation() As String
         Dim sb = New StringBuilder()
 
-        sb.Append("")
         sb.Append("(function() {" & vbLf)
         sb.Append("    var canvas = document.createElement('canvas');" & vbLf)
         sb.Append("    var id = 'childCanvas-' + Math.random().toString(36).slice(-8);" & vbLf)
@@ -80,20 +78,20 @@ Public Class TextAutoContentsViewModel
     End Function
 
     Public Overrides Function GetCreateJS(viewWidth As Integer, viewHeight As Integer) As String
-        Dim isAnime = CType(ViewContents.GetMoveAnimation(BindData), Integer) <> 0
+        Dim isAnimated = ViewContents.GetMoveAnimation(BindData) <> Models.Contents.MoveAnimationTypes.None
         ' The animated canvas is already offset by Top and Left, so text drawn on it starts from
         ' 0.
-        Dim actuallyLeft = If(isAnime, 0, Left)
-        Dim actuallyTop = If(isAnime, 0, Top)
+        Dim positionX = If(isAnimated, 0, Left)
+        Dim positionY = If(isAnimated, 0, Top)
 
         Dim textAlign = ViewContents.TextAlignmentBindSetting.GetMatchData(Of String)(BindData).ToLower()
         ' createjs anchors x at the alignment point, so x moves to the middle or the right edge of
         ' the box. For example, Left 100, Width 200 and center give x 200.
         Select Case textAlign
             Case "center"
-                actuallyLeft += Width / 2
+                positionX += Width / 2
             Case "right"
-                actuallyLeft += Width
+                positionX += Width
         End Select
 
         Dim verticalAlign = ViewContents.VerticalAlignmentBindSetting.GetMatchData(Of String)(BindData).ToLower()
@@ -101,9 +99,9 @@ Public Class TextAutoContentsViewModel
         ' the larger ratio). For example, Height 100, font 20, ratio 1 and center add 40.
         Select Case verticalAlign
             Case "center"
-                actuallyTop += Height / 2 - ViewContents.GetFontSize(BindData) * Math.Max(XRatio, YRatio) / 2
+                positionY += Height / 2 - ViewContents.GetFontSize(BindData) * Math.Max(XRatio, YRatio) / 2
             Case "bottom"
-                actuallyTop += Height - ViewContents.GetFontSize(BindData) * Math.Max(XRatio, YRatio)
+                positionY += Height - ViewContents.GetFontSize(BindData) * Math.Max(XRatio, YRatio)
         End Select
 
         ' The setting holds a WPF weight name, which is turned into the numeric OpenType weight
@@ -117,7 +115,7 @@ Public Class TextAutoContentsViewModel
 
         ' %TOP%, %LEFT%, %WIDTH% and %HEIGHT% appear only in the animated template. A replacement
         ' whose placeholder is absent does nothing.
-        Return (If(isAnime, GetJSTemplateWithAnimation(), GetJSTemplate())) _
+        Return (If(isAnimated, GetJSTemplateWithAnimation(), GetJSTemplate())) _
             .Replace("%TOP%", Top) _
             .Replace("%LEFT%", Left) _
             .Replace("%HEIGHT%", Height) _
@@ -131,8 +129,8 @@ Public Class TextAutoContentsViewModel
             .Replace("%ALPHA%", ViewContents.ForegroundBindSetting.GetMatchData(Of System.Windows.Media.Color)(BindData).GetOpacity()) _
             .Replace("%LINE_WIDTH%", If(ViewContents.IsTextWrap(BindData), Width.ToString(), "null")) _
             .Replace("%TEXT_ALIGN%", ToJSStringContent(textAlign)) _
-            .Replace("%POSITION_X%", actuallyLeft) _
-            .Replace("%POSITION_Y%", actuallyTop) _
+            .Replace("%POSITION_X%", positionX) _
+            .Replace("%POSITION_Y%", positionY) _
             .Replace("%ANIMATION%", GetAnimationJs("text"))
     End Function
 

@@ -72,8 +72,8 @@ Public Class TimelineChartAutoContentsViewModel
         Dim dv As DataView
         If Not IsNothing(ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any() Then
             Dim first = datas.First
-            Dim tmp As String = Nothing
-            If (first.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, tmp)) Then
+            Dim value As String = Nothing
+            If first.TryGetValue(ViewContents.SortBindSetting.BindColmun.ColumnName, value) Then
                 dv = datas.ToDataTable({ViewContents.SortBindSetting.BindColmun.ColumnName}).DefaultView
                 Dim sortDirection = If(ViewContents.OrderBindSetting.DefaultValue, "ASC", "DESC")
                 dv.Sort = "[" & ViewContents.SortBindSetting.BindColmun.ColumnName & "] " & sortDirection
@@ -133,7 +133,7 @@ Public Class TimelineChartAutoContentsViewModel
     ''' </summary>
     Public Overrides Function GetCreateJS(viewWidth As Integer, viewHeight As Integer) As String
         ' Generate Json Data
-        Dim DataJson = JsonConvert.SerializeObject(
+        Dim dataJson = JsonConvert.SerializeObject(
                 TableData.Select(
                 Function(row) New With {
                     .startTime = row(StartTimeColumn),
@@ -146,16 +146,16 @@ Public Class TimelineChartAutoContentsViewModel
         Dim paddingRight = viewWidth - (Left + Width)
         Dim paddingBottom = viewHeight - (Top + Height)
 
-        Dim bool = (Not String.IsNullOrEmpty(LabelColumn)).ToString().ToLower
+        Dim showLabel = (Not String.IsNullOrEmpty(LabelColumn)).ToString().ToLower
         ' JsonConvert.ToString returns the times already wrapped in single quotes, which is why
         ' {12} and {13} are unquoted in the template.
         Return String.Format(JsTemplate,
                              ViewParts.ID, Width, Height, Top, Left,
                              ViewContents.StrokeBindSetting.GetMatchData(Of System.Windows.Media.Color)(BindData).GetJSRGBA(),
                              ViewContents.FillBindSetting.GetMatchData(Of System.Windows.Media.Color)(BindData).GetJSRGBA(),
-                             Left, Top, paddingRight, paddingBottom, DataJson,
+                             Left, Top, paddingRight, paddingBottom, dataJson,
                              JsonConvert.ToString(StartTimeOfChartTime, "'"c, StringEscapeHandling.EscapeHtml),
-                             JsonConvert.ToString(EndTimeOfChartTime, "'"c, StringEscapeHandling.EscapeHtml), bool)
+                             JsonConvert.ToString(EndTimeOfChartTime, "'"c, StringEscapeHandling.EscapeHtml), showLabel)
     End Function
 
 End Class
