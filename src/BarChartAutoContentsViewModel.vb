@@ -75,17 +75,17 @@ Public Class BarChartAutoContentsViewModel
         End If
 
         For Each row In OrderedData
-            Dim xcolumn = String.Empty
-            Dim ycolumn = String.Empty
+            Dim label = String.Empty
+            Dim valueText = String.Empty
             Dim chartValue As Double
 
             '軸項目と表示項目をセット
-            If row.TryGetValue(independentValuePathColumnName, xcolumn) AndAlso row.TryGetValue(dependentValuePathColumnName, ycolumn) AndAlso Double.TryParse(ycolumn, chartValue) Then
+            If row.TryGetValue(independentValuePathColumnName, label) AndAlso row.TryGetValue(dependentValuePathColumnName, valueText) AndAlso Double.TryParse(valueText, chartValue) Then
                 ' Rows missing either column, or whose value does not parse as a Double in the
                 ' current culture, are skipped. ChartItems can therefore hold fewer entries than
                 ' OrderedData.
                 ChartItems.Add(New ChartItem With {
-                    .Name = xcolumn,
+                    .Name = label,
                     .Value1 = chartValue,
                     .Row = row
                 })

@@ -78,24 +78,24 @@ Public Class OBRILOR
     End Sub
 
     Private Sub Initialize(path As String, autoviews As List(Of AutoView))
-        Dim direct As New IO.DirectoryInfo(path)
-        If Not direct.Exists Then
-            direct.Create()
+        Dim outputDirectory As New IO.DirectoryInfo(path)
+        If Not outputDirectory.Exists Then
+            outputDirectory.Create()
         End If
 
-        Dim viewsDirect As New IO.DirectoryInfo(IO.Path.Combine(path, "views"))
-        If Not viewsDirect.Exists Then
-            viewsDirect.Create()
+        Dim viewsDirectory As New IO.DirectoryInfo(IO.Path.Combine(path, "views"))
+        If Not viewsDirectory.Exists Then
+            viewsDirectory.Create()
         End If
 
-        Dim imagedirect As New IO.DirectoryInfo(IO.Path.Combine(viewsDirect.FullName, "images"))
-        If Not imagedirect.Exists Then
-            imagedirect.Create()
+        Dim imageDirectory As New IO.DirectoryInfo(IO.Path.Combine(viewsDirectory.FullName, "images"))
+        If Not imageDirectory.Exists Then
+            imageDirectory.Create()
         End If
 
-        Dim audioDirect As New IO.DirectoryInfo(IO.Path.Combine(viewsDirect.FullName, "audio"))
-        If Not audioDirect.Exists Then
-            audioDirect.Create()
+        Dim audioDirectory As New IO.DirectoryInfo(IO.Path.Combine(viewsDirectory.FullName, "audio"))
+        If Not audioDirectory.Exists Then
+            audioDirectory.Create()
         End If
 
         'vendorsフォルダの更新
@@ -114,11 +114,11 @@ Public Class OBRILOR
 
         ' This reads the copy made just above, so the placeholders are present again on every
         ' start; it must run after the copy loop and needs autoView.js among the copied files.
-        Dim viewAutoJs = IO.File.ReadAllText(IO.Path.Combine(path, "autoView.js"))
+        Dim autoViewJs = IO.File.ReadAllText(IO.Path.Combine(path, "autoView.js"))
         ' The placeholders are replaced together with their quotes, leaving a JSON value and a
         ' JavaScript boolean literal.
-        viewAutoJs = viewAutoJs.Replace("'ReplaceViewSettings'", AutoOutputsJsonConverter.Convert(autoviews)).Replace("'IsDisplayMenu'", WebOutputService.IsDisplayMenu(_DatabasePath).ToJSString())
-        IO.File.WriteAllText(IO.Path.Combine(path, "autoView.js"), viewAutoJs)
+        autoViewJs = autoViewJs.Replace("'ReplaceViewSettings'", AutoOutputsJsonConverter.Convert(autoviews)).Replace("'IsDisplayMenu'", WebOutputService.IsDisplayMenu(_DatabasePath).ToJSString())
+        IO.File.WriteAllText(IO.Path.Combine(path, "autoView.js"), autoViewJs)
 
         Dim autoViewConfigs = autoviews.SelectMany(Function(c) c.AutoViewConfigs).ToList
 
@@ -131,7 +131,7 @@ Public Class OBRILOR
             ' format.
             If Not String.IsNullOrEmpty(vc.ImageSourceBindSetting.DefaultValue) Then
                 Dim imageBytes = Convert.FromBase64String(vc.ImageSourceBindSetting.DefaultValue)
-                IO.File.WriteAllBytes(IO.Path.Combine(imagedirect.FullName, $"{vc.ID}.png"), imageBytes)
+                IO.File.WriteAllBytes(IO.Path.Combine(imageDirectory.FullName, $"{vc.ID}.png"), imageBytes)
             End If
         Next
 
@@ -147,8 +147,8 @@ Public Class OBRILOR
                 Else
                     ' Audio is named by its source file name only, so two sources with the same
                     ' name overwrite each other.
-                    Dim audioDirectPath = IO.Path.Combine(audioDirect.FullName, IO.Path.GetFileName(audioPath))
-                    IO.File.Copy(audioPath, audioDirectPath, True)
+                    Dim audioCopyPath = IO.Path.Combine(audioDirectory.FullName, IO.Path.GetFileName(audioPath))
+                    IO.File.Copy(audioPath, audioCopyPath, True)
                 End If
             Next
         Next

@@ -16,14 +16,14 @@ Public Class PieChartAutoContentsViewModel
         ' Sorting happens only when a sort column is bound and the first row has it. Values
         ' compare as text, so "10" comes before "9".
         If Not IsNothing(ViewContents.SortBindSetting.BindColmun) AndAlso datas.Any Then
-            Dim nameColumn = ViewContents.SortBindSetting.BindColmun.ColumnName
-            If datas.First.TryGetValue(nameColumn, Nothing) Then
+            Dim sortColumnName = ViewContents.SortBindSetting.BindColmun.ColumnName
+            If datas.First.TryGetValue(sortColumnName, Nothing) Then
                 ' A true DefaultValue gives ascending order, anything else descending.
                 Select Case If(ViewContents.OrderBindSetting.DefaultValue, "ASC", "DESC")
                     Case "ASC"
-                        OrderedData = datas.OrderBy(Function(d) d.FirstOrDefault(Function(c) c.Key = nameColumn).Value)
+                        OrderedData = datas.OrderBy(Function(d) d.FirstOrDefault(Function(c) c.Key = sortColumnName).Value)
                     Case "DESC"
-                        OrderedData = datas.OrderByDescending(Function(d) d.FirstOrDefault(Function(c) c.Key = nameColumn).Value)
+                        OrderedData = datas.OrderByDescending(Function(d) d.FirstOrDefault(Function(c) c.Key = sortColumnName).Value)
                 End Select
             End If
         End If
